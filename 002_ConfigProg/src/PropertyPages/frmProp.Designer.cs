@@ -1,0 +1,22 @@
+namespace ConfigProg.PropertyPages {
+	partial class frmProp {
+		private System.ComponentModel.IContainer components;
+
+		protected override void Dispose(bool disposing) {
+			if (disposing && components != null) {
+				components.Dispose();
+			}
+			base.Dispose(disposing);
+		}
+
+		#region Windows Form Designer generated code
+
+		private void InitializeComponent() {
+			this.components = new System.ComponentModel.Container();
+			this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
+			this.Text = "frmProp";
+		}
+
+		#endregion
+	}
+}
