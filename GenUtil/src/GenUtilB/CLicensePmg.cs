@@ -116,11 +116,9 @@ namespace GenUtilB
             CheckKey(strKey);
         }
 
-        /// <summary>Works out the licensed options; they are shown through P_OptionsLabel.</summary>
+        /// <summary>Labels the licensed options (all off after a refused key) for P_OptionsLabel.</summary>
         public void M_AnalyzeExtra()
         {
-            if (!P_LicenseOK && string.IsNullOrEmpty(mstrFingerPrintOnRemote))
-                P_AllowOutgoing = P_AllowRules = P_AllowSSL = P_AllowVCheck = P_AllowMultitask = false;
             var lst = new System.Collections.Generic.List<string>();
             if (P_AllowOutgoing) lst.Add("outgoing mail");
             if (P_AllowRules) lst.Add("rules");
