@@ -18,7 +18,7 @@ namespace AsyncClientServerLib
     /// </summary>
     public class CRemoteControlServer : AbstractSocketServer
     {
-        public const int PORT_RemoteControl = 31754;
+        private const int PORT_RemoteControl = 31754;
 
         /// <summary>
         /// The remote control drops a link that stays silent for 180 s; the heartbeat keeps it
