@@ -19,6 +19,9 @@ namespace TalneFen
 			English = 2,
 			French = 3,
 			German = 4,
+			en = English, fr = French, de = German,
+			Enu = English, Fra = French, Deu = German,
+			None = UseTemplate,
 		}
 
 		#region string conversion and resources
@@ -468,7 +471,7 @@ namespace TalneFen
 			return strDatePart + strTimePart;
 		}
 
-        public enum EnumProtocol { POP3, SMTP }
+        public enum EnumProtocol { POP3, SMTP, Pop3 = POP3, Smtp = SMTP, smtp = SMTP, peSender = SMTP }
 
         private const string XML_NBSpace = "&nbsp;";
         public const string XML_Comma = "&comma;";
@@ -537,6 +540,7 @@ namespace TalneFen
 		public enum FILEACCESSRESULT
 		{
 			OK,
+			Success = OK,
 			ERR_NOTFOUND,
 			ERR_LOCKED,
 			ERR_UNKNOWN,
@@ -804,6 +808,46 @@ namespace TalneFen
             strLocalMachine += SEP_DiskRead + strLicensee.Replace(SEP_DiskRead.ToString(), XML_Comma);
             IniReader ini = new IniReader(ConfigIniFile);
             ini.Write("Options", INIPARM_LOCALMACHINE, strLocalMachine);
+        }
+
+        // SSL and SMTP AUTH helpers: SSLOption is a value with the certificate check as a flag bit.
+        public static string SslOptionDisplay(RenroLin.C_SmtpClient.SSLOption enuSsl)
+        {
+            RenroLin.C_SmtpClient.SSLOption enuBase = SslOptionWithoutCertifValidation(enuSsl);
+            if (enuBase == RenroLin.C_SmtpClient.SSLOption.NoSSL)
+            {
+                return string.Empty;
+            }
+            bool fCheck = (enuSsl & RenroLin.C_SmtpClient.SSLOption.SSLCheckCertificate) != 0;
+            return (enuBase == RenroLin.C_SmtpClient.SSLOption.SSLImplicit ? "SSL" : "STARTTLS") + (fCheck ? " (certificate checked)" : string.Empty);
+        }
+        public static RenroLin.C_SmtpClient.SSLOption SslOptionWithoutCertifValidation(RenroLin.C_SmtpClient.SSLOption enuSsl)
+        {
+            return enuSsl & ~RenroLin.C_SmtpClient.SSLOption.SSLCheckCertificate;
+        }
+        public static int DefaultPort(RenroLin.C_SmtpClient.SSLOption enuSsl, EnumProtocol enuProtocol)
+        {
+            bool fImplicit = SslOptionWithoutCertifValidation(enuSsl) == RenroLin.C_SmtpClient.SSLOption.SSLImplicit;
+            if (enuProtocol == EnumProtocol.POP3)
+            {
+                return fImplicit ? 995 : 110;
+            }
+            return fImplicit ? 465 : 25;
+        }
+        /// <summary>
+        /// No AUTH, or AUTH with the best method the server offers (CRAM-MD5 when allowed), else LOGIN.
+        /// </summary>
+        public static RenroLin.C_SmtpClient.LannetraSmtpAuthentication BoolToSmtpAuth(bool fAuth, bool? fUseCramMd5IfAvail = null)
+        {
+            if (!fAuth)
+            {
+                return RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None;
+            }
+            return fUseCramMd5IfAvail == false ? RenroLin.C_SmtpClient.LannetraSmtpAuthentication.Login : RenroLin.C_SmtpClient.LannetraSmtpAuthentication.Auto;
+        }
+        public static bool SmtpAuthToBool(RenroLin.C_SmtpClient.LannetraSmtpAuthentication enuAuth)
+        {
+            return enuAuth != RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None && enuAuth != RenroLin.C_SmtpClient.LannetraSmtpAuthentication.Unknown;
         }
 	}//END CConfig
 }//END NAMESPACE

@@ -17,6 +17,7 @@ namespace TalneFen {
             ,NoMailFrom = 28002
             ,FileNotFound = 28003
             ,MissingRcptTo = 28004
+            ,none = NoError, OK = NoError, fileMissing = FileNotFound
         }
 
         public enum MsgPriority {
@@ -30,7 +31,8 @@ namespace TalneFen {
             Short = 1,
             TooBig = 2,
             Error = 3,
-            Error_NoOrigMsg = 4
+            Error_NoOrigMsg = 4,
+            none = None, short_notif = Short, NotifyOnly = Short, too_big = TooBig, smtp_error = Error, smtp_error_sendnow = Error_NoOrigMsg
         }
 
         public const int OUTGOINGSIZELIMIT_Default = 0; //size limit should be used to qualify on FROM-address, now other than for NDNs
@@ -367,24 +369,143 @@ namespace TalneFen {
         private string mstrCompleteSubject;
         private string mstrFromInMessage;
 
+        /// <summary>
+        /// Subject header of the message file, decoded; the envelope subject when the file cannot be read.
+        /// </summary>
         public string P_CompleteSubject
         {
             get
             {
-                return "Not implemented";
+                GetDetailsFromRebex();
+                return mstrCompleteSubject;
             }
         }
 
+        /// <summary>
+        /// Address of the From header of the message file; empty when there is none.
+        /// </summary>
         public string P_FromInMsg
         {
             get {
-                return "Not implemented";
+                GetDetailsFromRebex();
+                return mstrFromInMessage;
             }
         }
 
         private string GetDetailsFromRebex()
         {
-            return "not implemented";
+            if (mstrCompleteSubject != null)
+            {
+                return string.Empty;
+            }
+            mstrCompleteSubject = this.P_MessageSubject ?? string.Empty;
+            mstrFromInMessage = string.Empty;
+            try
+            {
+                MimeKit.HeaderList headers = MimeKit.HeaderList.Load(this.P_FileName);
+                string strSubject = headers[MimeKit.HeaderId.Subject];
+                if (strSubject != null)
+                {
+                    mstrCompleteSubject = strSubject;
+                }
+                MimeKit.InternetAddressList addrs;
+                string strFrom = headers[MimeKit.HeaderId.From];
+                if (strFrom != null && MimeKit.InternetAddressList.TryParse(strFrom, out addrs))
+                {
+                    foreach (MimeKit.MailboxAddress mbx in addrs.Mailboxes)
+                    {
+                        mstrFromInMessage = mbx.Address;
+                        break;
+                    }
+                }
+                return string.Empty;
+            }
+            catch (Exception ex)
+            {
+                return ex.Message;
+            }
+        }
+
+        //------------------------- notifications to the sender -----------------------------------
+        public static bool MSmtpResultOK(string strRcptResult, ref bool fIsGood)
+        {
+            bool fTemp;
+            int intCode = GenUtilC.CInetMail.GetReplyCode(strRcptResult, out fTemp);
+            bool fOK = intCode >= 200 && intCode < 300;
+            fIsGood = fOK || fTemp;
+            return fOK;
+        }
+        private static bool HasResult(List<string> lstResults, bool fWantOK, bool fWantPermanentError)
+        {
+            if (lstResults == null) return false;
+            foreach (string strResult in lstResults)
+            {
+                bool fGood = false;
+                bool fOK = MSmtpResultOK(strResult, ref fGood);
+                if ((fWantOK && fOK) || (fWantPermanentError && !fGood)) return true;
+            }
+            return false;
+        }
+        public bool P_SmptResultHasAtLeast1Successful { get { return HasResult(this.P_RcptToResult, true, false); } }
+        public bool P_SmtpResult2NotifyHasAtLeast1Successful { get { return HasResult(this.P_RcptToResult2Notify, true, false); } }
+        public bool P_SmtpResultsCurrent_HasPermanentErrors { get { return HasResult(this.P_RcptToResult2Notify, false, true); } }
+
+        /// <summary>
+        /// Hours since the last notice exceed the notice interval of the message's priority (0 = never).
+        /// </summary>
+        public bool PWarningForTransientErr
+        {
+            get
+            {
+                int intHours = this.P_MsgPriority == MsgPriority.High ? moOutgoing.P_intNotifyNotSentHigh
+                    : this.P_MsgPriority == MsgPriority.Low ? moOutgoing.P_intNotifyNotSentLow : moOutgoing.P_intNotifyNotSentNormal;
+                return !this.P_Done && intHours > 0 && (DateTime.Now - this.P_DateLastNotify).TotalHours >= intHours;
+            }
+        }
+        public bool MReturnMsgNow(out int nbDays)
+        {
+            TimeSpan tsInQueue = DateTime.Now - this.P_DateQueued;
+            nbDays = (int)tsInQueue.TotalDays;
+            int intHours = moOutgoing.P_intReturnNotSentAfter > 0 ? moOutgoing.P_intReturnNotSentAfter : moOutgoing.P_lngReturnNotSentAfterDefault;
+            return tsInQueue.TotalHours >= intHours;
+        }
+        private string MsgText(CTemplate oTemplate, out string strPrefix, string strError)
+        {
+            string strText = oTemplate.PText;
+            strPrefix = oTemplate.PSubjectPrefix;
+            strText = CUtil.ReplaceCaseInsensitive(strText, "%Recipients%", this.P_RcptToToString);
+            strText = CUtil.ReplaceCaseInsensitive(strText, "%Queued%", this.P_DateQueuedToString);
+            strText = CUtil.ReplaceCaseInsensitive(strText, "%Size%", this.P_SizeToString);
+            strText = CUtil.ReplaceCaseInsensitive(strText, "%Results%", this.P_RcptToResult2Notify == null ? string.Empty : string.Join(Environment.NewLine, this.P_RcptToResult2Notify.ToArray()));
+            return CUtil.ReplaceCaseInsensitive(strText, "%Error%", strError ?? this.P_ErrorInfo ?? string.Empty);
+        }
+        public string MGetMsgTxtDeletedByAdmin(ref string strPrefix)
+        {
+            return MsgText(moOutgoing.P_MsgTemplateDeletedByAdmin, out strPrefix, this.P_DeletedByAdmin);
+        }
+        public string MGetMsgTextSent(bool fSendDirect, bool fNotDoneAndDirect, bool fDeleteWhenSent, out string strPrefix, out bool fSendWholeMsg)
+        {
+            bool fSomeOK = this.P_SmtpResult2NotifyHasAtLeast1Successful;
+            bool fSomeBad = HasResult(this.P_RcptToResult2Notify, false, true) || fNotDoneAndDirect;
+            fSendWholeMsg = fSomeBad;
+            CTemplate oTemplate = !fSomeBad ? moOutgoing.P_MsgTemplateSentSucc : fSomeOK ? moOutgoing.P_MsgTemplateSentSuccUnsucc : moOutgoing.P_MsgTemplateSentUnsucc;
+            return MsgText(oTemplate, out strPrefix, null);
+        }
+        public string MGetMsgTextTooBig(int intIspSizeLimit, out string strPrefix)
+        {
+            return CUtil.ReplaceCaseInsensitive(MsgText(moOutgoing.P_MsgTemplateNotSentTooBig, out strPrefix, null), "%SizeLimit%", CUtil.ShowSize(intIspSizeLimit));
+        }
+        public string MGetMsgTextSmtpError(out string strPrefix)
+        {
+            return MsgText(moOutgoing.P_MsgTemplateSmtpError, out strPrefix, null);
+        }
+        public string MGetMsgTextInQNotSentWarning(out string strPrefix)
+        {
+            return MsgText(moOutgoing.P_MsgTemplateStillQueued, out strPrefix, this.MSmtpResults_GetFirstTempError(false));
+        }
+        public string MGetMsgTextGenericNotSent(string strErrMsg, out string strPrefix)
+        {
+            return MsgText(moOutgoing.P_MsgTemplateNotSentGeneric, out strPrefix, strErrMsg);
         }
 
         //--------------------------------- FUNCTIONALITY -----------------------------------------

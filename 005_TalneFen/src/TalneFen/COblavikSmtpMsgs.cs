@@ -233,7 +233,7 @@ namespace TalneFen
         //-------------------------------------------------------------------------
         public bool MToXml(string strXmlFileName,
                            ref List<string> lstErr,
-                           out int totalMsgCount)
+                           ref int totalMsgCount)
         {
             XmlDocument xmlDoc = new XmlDocument();
             XmlNode oXmlRootNod = xmlDoc.CreateElement(XML_Root);

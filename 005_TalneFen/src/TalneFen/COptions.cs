@@ -236,6 +236,7 @@ namespace TalneFen
             // 3 turns on both. The two are independent, unlike the Debug digits.
             this.PfInboundSmtpTrace = (iInboundSmtpTrace & 1) == 1;
             this.PfInboundSmtpNotifyTrace = (iInboundSmtpTrace & 2) == 2;
+            this.PfPop3Trace = oIni.ReadBoolean(SECTION_Options, INIPARM_POP3Trace, false);
 
             this.P_OutgoingTemplatesUpToDate = oIni.ReadBoolean(SECTION_Options, INIPARM_OutgoingTemplatesUpToDate, false);
             this.PenumTemplateLangID = CConfig.StringToLangId(oIni.ReadString(SECTION_Options, INIPARM_TemplateLangID, CConfig.LangIdToString(CConfig.LangID.English)));
@@ -394,7 +395,8 @@ namespace TalneFen
                 /// </summary>
                 CollectFor = 1,
 
-                Immediately = 2
+                Immediately = 2,
+                Never = WhenConnected, FreezeInQ = CollectFor, WithinDelay = CollectFor, Immediate = Immediately
             }
             public enum SessionSequence
             {
@@ -415,7 +417,8 @@ namespace TalneFen
                 /// <summary>
                 /// OutQ and pull are handled independent from each other
                 /// </summary>
-                OutQIndependent = 3
+                OutQIndependent = 3,
+                IndependantServicesOnly = OutQIndependent
             }
 
             private CConfig moConfig;
@@ -754,8 +757,15 @@ namespace TalneFen
             {
                 Incoming = 10,
                 Outgoing = 11,
-                Connect = 12
+                Connect = 12,
+                InboundLog = Incoming, OutLog = Outgoing, Out = Outgoing, CnxLog = Connect, Session = Connect
             }
+
+            /// <summary>
+            /// Columns of the incoming and outgoing message logs: indexes IDXLOG_* into PLogIncoming and PLogOutgoing.
+            /// </summary>
+            public enum LogInboundCol { From = IDXLOG_From, Orig = IDXLOG_To, Subject = IDXLOG_Subject, OrigIP = IDXLOG_OrigIP }
+            public enum LogOutgoingCol { From = IDXLOG_From, To = IDXLOG_To, Subject = IDXLOG_Subject }
 
             /// <summary>
             /// These are indexes into the PLogIncoming and PLogOutgoing flag arrays.

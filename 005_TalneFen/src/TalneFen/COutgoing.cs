@@ -18,6 +18,7 @@ namespace TalneFen
             BySize,
             ByPriorityThenSize,
             ByPriorityKeepOrder,
+            ByFileKey = KeepOrder,
         }
 
         public enum DSN
@@ -198,7 +199,7 @@ namespace TalneFen
         /// <summary>
         /// For MWizFrm when adding license.
         /// </summary>
-        public bool MRefresh(bool fCloseSmtpRelaysFile, out string strMsg)
+        public bool MRefresh(bool fCloseSmtpRelaysFile, ref string strMsg)
         {
             return ReadConfig(fCloseSmtpRelaysFile, out strMsg);
         }
@@ -208,8 +209,47 @@ namespace TalneFen
             bool fError = false;
 
             m_FromFile(out strMsg);
+            P_SmtpRelays = new CSmtpRelays(moConfig);
+            string strRelaysMsg;
+            if (!P_SmtpRelays.MFromFile(out strRelaysMsg))
+            {
+                strMsg += strRelaysMsg;
+            }
 
             return ! fError;
+        }
+
+        /// <summary>
+        /// Called when the configuration program ends: nothing is held open between reads.
+        /// </summary>
+        public void MTerminate()
+        {
+        }
+
+        /// <summary>
+        /// Relays per sender domain, from the SMTP relay file in the config folder.
+        /// </summary>
+        public CSmtpRelays P_SmtpRelays { get; private set; }
+        public RenroLin.C_SmtpClient.SSLOption P_enuUseSSL { get; set; }
+        public RenroLin.C_SmtpClient.SSLOption P_enuUseSSL2 { get; set; }
+
+        // Templates of the notifications sent to the sender of an outgoing message.
+        public CTemplate P_MsgTemplateSentSucc { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_SentSucc); } }
+        public CTemplate P_MsgTemplateSentSuccUnsucc { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_SentSuccUnsucc); } }
+        public CTemplate P_MsgTemplateSentUnsucc { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_SentUnsucc); } }
+        public CTemplate P_MsgTemplateNotSentGeneric { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_NotSentGeneric); } }
+        public CTemplate P_MsgTemplateSmtpError { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_SmtpError); } }
+        public CTemplate P_MsgTemplateNotSentTooBig { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_NotSentTooBig); } }
+        public CTemplate P_MsgTemplateDeletedByAdmin { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_DeletedByAdmin); } }
+        public CTemplate P_MsgTemplateStillQueued { get { return new CTemplate(moConfig, CTemplate.TemplateType.Out_StillQueued); } }
+
+        /// <summary>
+        /// MAIL FROM of a notification: empty (null sender) unless empty MAIL FROM is not to be used,
+        /// then the given sender.
+        /// </summary>
+        public string M_MailFrom4Notification(string strSender)
+        {
+            return P_DontUseEmptyMailFrom4Notifications ? strSender : string.Empty;
         }
 
         // PROPERTIES
@@ -860,6 +900,7 @@ namespace TalneFen
 
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_AllowIdentifiedOnly, P_AllowIdentifiedOnly);
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Warn4NotIdentified, P_Warn4NotIdentified);
+            fOk &= P_SmtpRelays == null || P_SmtpRelays.MToFile(ref mstrSaveErrMsg);
 
             return fOk;
         }
@@ -991,12 +1032,16 @@ namespace TalneFen
             // Only the first comma-separated token becomes the archive recipient; any further
             // entries are ignored here.
             P_strArchiveToSmtpRelay = CUtil.Token(ref strRecipients, ','.ToString()).Trim();
+            PArchiveToRecipient = moRecipients == null || string.IsNullOrEmpty(P_strArchiveToSmtpRelay) ? null
+                : moRecipients.PList.Find(r => string.Equals(r.PSmtpAddress, P_strArchiveToSmtpRelay, StringComparison.OrdinalIgnoreCase));
+            P_enuUseSSL = (RenroLin.C_SmtpClient.SSLOption)oIniR.ReadInteger(SECTION_Outgoing, INIPARM_ISP_SSL, 0);
+            P_enuUseSSL2 = (RenroLin.C_SmtpClient.SSLOption)oIniR.ReadInteger(SECTION_Outgoing, INIPARM_ISP_SSL2, 0);
 
             P_strHeaderPriority = oIniR.ReadString(SECTION_Outgoing, INIPARM_HeaderPriority, moIntMailServer.P_DefaultPriHeaderName);
             P_strHeaderValHighPri = oIniR.ReadString(SECTION_Outgoing, INIPARM_HeaderValHighPri, moIntMailServer.P_DefaultPriHiValue);
             P_strHeaderValLowPri = oIniR.ReadString(SECTION_Outgoing, INIPARM_HeaderValLowPri, moIntMailServer.P_DefaultPriLoValue);
 
-            P_DontUseEmptyMailfrom4Notifications = oIniR.ReadCreateBoolean(SECTION_Outgoing, INIPARM_DontUseEmtpyMailFrom4Notifications, false);
+            P_DontUseEmptyMailFrom4Notifications = oIniR.ReadCreateBoolean(SECTION_Outgoing, INIPARM_DontUseEmtpyMailFrom4Notifications, false);
             P_fAvoidEmptyReturnPath = oIniR.ReadCreateBoolean(SECTION_Outgoing, INIPARM_AvoidEmptyReturnPath, false);
 
             P_OofMakeAnonymous = oIniR.ReadCreateBoolean(SECTION_Outgoing, INIPARM_OofMakeAnonymous, false);
