@@ -24,6 +24,11 @@ Public Class C_Pop3AccountRebex
         Reading
         Downloading
         No_ErrorRetry
+        'the names the callers use for these states
+        WaitingForConnection = Disconnected
+        WaitingForMessage = Ready
+        QueryingList = Reading
+        IncomingMsg = Downloading
     End Enum
 
     ''' <summary>
@@ -35,6 +40,9 @@ Public Class C_Pop3AccountRebex
         ToEvent        'The trace goes to an event (ETrace(data))
         ToFileHexencode     'The trace goes into a file that is hexencoded so that sensitive information cannot be seen
         ToFileCleartext     'The trace goes into a file, without any encoding
+        Off = None
+        FileAndMemory = ToFileCleartext
+        fileTracing = ToFileCleartext
     End Enum
 
     Public Enum MailAddressField
@@ -43,6 +51,7 @@ Public Class C_Pop3AccountRebex
         Host        'The host part from the email address; e.g. from : userA@domain_1.com -> domain_1.com 
         User        'The user part of the email address; e.g. from : userA@domain_1.com -> userA 
         Complete    'The full address that results from: Displayname + User + Host ("First Name" <userA@domain_1.com>)
+        Anywhere = Complete
     End Enum
 
     Public Enum MailAttachmenField

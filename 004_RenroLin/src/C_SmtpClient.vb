@@ -1771,6 +1771,17 @@ Public Class C_SmtpClient
         SSLImplicit = 1
         SSLExplicit = 2
         SSLCheckCertificate = 256
+        'the names the callers use for these options
+        None = NoSSL
+        peSslNoUse = NoSSL
+        SSL_Option_None = NoSSL
+        AlwaysSSL = SSLImplicit
+        SSL_Option_Implicit = SSLImplicit
+        StartTls = SSLExplicit
+        SSL_Option_ExplicitIfServerAvailable = SSLExplicit
+        ExplicitSslAllCerts = SSLExplicit
+        Auto = SSLExplicit
+        SSL_AcceptOnlyValidCertificates = SSLCheckCertificate
     End Enum
 
     Public Enum TraceOption As Integer
@@ -1778,6 +1789,7 @@ Public Class C_SmtpClient
         ToEvent = 1
         ToFileHexencode = 2
         ToFileCleartext = 3
+        File = ToFileCleartext
     End Enum
 
     Public Enum enumSmtpState As Integer
