@@ -251,7 +251,8 @@ namespace Rebex.Net
             {
                 if (e is TimeoutException) return true;
                 var se = e as System.Net.Sockets.SocketException;
-                if (se != null && se.SocketErrorCode == System.Net.Sockets.SocketError.TimedOut) return true;
+                // under Mono a receive timeout shows as WouldBlock
+                if (se != null && (se.SocketErrorCode == System.Net.Sockets.SocketError.TimedOut || se.SocketErrorCode == System.Net.Sockets.SocketError.WouldBlock)) return true;
             }
             return false;
         }
