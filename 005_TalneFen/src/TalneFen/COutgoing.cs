@@ -1036,6 +1036,19 @@ namespace TalneFen
                 : moRecipients.PList.Find(r => string.Equals(r.PSmtpAddress, P_strArchiveToSmtpRelay, StringComparison.OrdinalIgnoreCase));
             P_enuUseSSL = (RenroLin.C_SmtpClient.SSLOption)oIniR.ReadInteger(SECTION_Outgoing, INIPARM_ISP_SSL, 0);
             P_enuUseSSL2 = (RenroLin.C_SmtpClient.SSLOption)oIniR.ReadInteger(SECTION_Outgoing, INIPARM_ISP_SSL2, 0);
+            // Hours per priority (lo,norm,hi) after which the sender of a message still queued is told.
+            string[] arrNotify = oIniR.ReadString(SECTION_Outgoing, INIPARM_NotSentNotification, string.Empty).Split(',');
+            P_intNotifyNotSentLow = CConfig.StringToInt(arrNotify[0], 0);
+            P_intNotifyNotSentNormal = arrNotify.Length > 1 ? CConfig.StringToInt(arrNotify[1], 0) : 0;
+            P_intNotifyNotSentHigh = arrNotify.Length > 2 ? CConfig.StringToInt(arrNotify[2], 0) : 0;
+            P_intReturnNotSentAfter = oIniR.ReadInteger(SECTION_Outgoing, INIPARM_NotSentReturnAfter, 0);
+            P_fReturnNotSentAfterIsDefault = P_intReturnNotSentAfter <= 0;
+            mstrAcceptFromIP = oIniR.ReadString(SECTION_Outgoing, INIPARM_AcceptFromIP, string.Empty);
+            P_SmtpCliDSNDefault = (DSN)oIniR.ReadInteger(SECTION_Outgoing, INIPARM_SmtpCliDSNDefault, (int)DSN.Never);
+            P_fSessionlog4AllSmtpErrors = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_SessionLog4AllSmtpErrors, false);
+            P_fUniqueAddressTag_InSenderDomainOnly = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_Unique_ADDRESS_TAG_InSenderDomainOnly, false);
+            string[] arrDrop = oIniR.ReadString(SECTION_Outgoing, INIPARM_SilentdropSubjectPrefix, string.Empty).ToLowerInvariant().Split(new[] { ';' }, StringSplitOptions.RemoveEmptyEntries);
+            ParrSilentDropSubjectPrefix = arrDrop.Length == 0 ? null : Array.ConvertAll(arrDrop, x => x.Trim());
 
             P_strHeaderPriority = oIniR.ReadString(SECTION_Outgoing, INIPARM_HeaderPriority, moIntMailServer.P_DefaultPriHeaderName);
             P_strHeaderValHighPri = oIniR.ReadString(SECTION_Outgoing, INIPARM_HeaderValHighPri, moIntMailServer.P_DefaultPriHiValue);
