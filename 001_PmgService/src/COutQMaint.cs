@@ -8,7 +8,6 @@ using System.Threading;
 using GenUtilB;
 using GenUtilC;
 using AsyncClientServerLib.Message;
-using PmgIncoming;
 using LannoLix;
 using TalneFen;
 using RenroLin;
@@ -969,10 +968,10 @@ namespace Pmg.Service
                     oPop3Rebex.PSmtpTraceFile = PTraceFile;
                     return;
                 }
-                oPop3Rebex.PPop3TraceOption = C_Pop3AccountRebex.TraceOption.off;
+                oPop3Rebex.PPop3TraceOption = C_Pop3AccountRebex.TraceOption.Off;
                 return;
             }
-            oPop3Rebex.PPop3TraceOption = C_Pop3AccountRebex.TraceOption.off;
+            oPop3Rebex.PPop3TraceOption = C_Pop3AccountRebex.TraceOption.Off;
         }
 
         /// <summary>

@@ -71,7 +71,7 @@ namespace Pmg.Service
             moPop3Account.ESendMsgsDone += new C_Pop3AccountRebex.ESendMsgsDoneEventHandler(moPop3Account_ESendMsgsDone);
         }
 
-        public bool M_Connect(string strHelo, string strServer, int intPort, C_SmtpClient.SSLOption enuUseSSL, string strLogin, string strPwd, C_SmtpClient.PmgSmtpAuthentication enuSmtpAuth, int intTimeout, out string strLoginMethod, out string strErrMsg)
+        public bool M_Connect(string strHelo, string strServer, int intPort, C_SmtpClient.SSLOption enuUseSSL, string strLogin, string strPwd, C_SmtpClient.LannetraSmtpAuthentication enuSmtpAuth, int intTimeout, out string strLoginMethod, out string strErrMsg)
         {
             strErrMsg = string.Empty;
             mstrLoginMethod = string.Empty;

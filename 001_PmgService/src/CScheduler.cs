@@ -5,6 +5,7 @@ using AsyncClientServerLib.Message;
 using ConfigProg;
 using Pmg.Service.Tasks;
 using Pmg.Service.Properties;
+using TalneFen;
 
 namespace Pmg.Service
 {
@@ -276,7 +277,7 @@ namespace Pmg.Service
 
                 strLogMsg = strLogMsg + string.Format(" ({0})|{1}", strVersionString, this.moPmgConfig.PLicensePmg.P_LicenseFingerPrintV2) + strAboutSupp;
 
-                this.moServiceHost.MAddToLog(this, PmgServiceMessage.MsgType.Info, 0, strLogMsg, false);
+                this.moServiceHost.MAddToLog(this, PmgServiceMessage.MsgType.Info, 0, strLogMsg, false, PmgServiceMessage.MessageStyle.Normal);
 
                 // A session is starting, so the pending retry and connect times are cleared; the
                 // next tick schedules again from scratch.

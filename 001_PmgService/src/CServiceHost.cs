@@ -1641,7 +1641,7 @@ namespace Pmg.Service
         int eventlogID)
     {
       // fOnlyConsole is used for notifications during initialization, after which we could inform eventlog.
-      if (Environment.UserInteractive)
+      if (Environment.UserInteractive || Program.PRunningInConsole)
       {
         ConsoleColor lcolorDefault = ConsoleColor.Cyan;
         switch (eventlogType)

@@ -272,7 +272,7 @@ namespace ConfigProg
             // Ougoing mail
             if (this.POutgoing == null)
             {
-                this.POutgoing = new COutgoing(this.PConfig, this.PInternalMailServer, this.PRecipients, fFromFile, ref strErrMsg, ref fSeriousError);
+                this.POutgoing = new COutgoing(this.PConfig, this.PInternalMailServer, this.PRecipients, fFromFile, out strErrMsg, out fSeriousError);
             }
             else
             {

@@ -403,7 +403,7 @@ namespace Pmg.Service.Tasks
 			}
 			else
 			{
-				if (oSmtpClient.P_AuthMethodUsed > C_SmtpClient.AuthMethod.None)
+				if (oSmtpClient.P_AuthMethodUsed > C_SmtpClient.LannetraSmtpAuthentication.None)
 				{
 					AddToLog(strConnectingTo + string.Format(Resources.OUTDEQ_Connect_AuthSuccessful,
 							strLoginMethod), false, MessageStyle.Success);

@@ -260,7 +260,7 @@ namespace Pmg.Service.Tasks
             PSizeTooBig += size;
          }
 
-      public void MInitCountdown(bool? fIncrement)
+      public void MInitCountdown(bool? fIncrement = null)
          {
          moServiceHost.MInitCountdown(fIncrement);
          }
