@@ -1715,6 +1715,7 @@ Public Class C_Pop3AccountRebex
                 If Not String.IsNullOrEmpty(strLannetraVersionPlusKey) _
                 And Not String.IsNullOrEmpty(strDateForHeader) Then
                     strmWriter = New IO.StreamWriter(oMemStream, System.Text.Encoding.ASCII)
+                    strmWriter.NewLine = vbCrLf 'a mail header line ends in CRLF on every platform
                     strmWriter.WriteLine("Received: from {0}/{1} by {2} with POP3 protocol (BELBEDOR MailGate {3}); {4}", _
                                          mstrHost, mstrUser, System.Windows.Forms.SystemInformation.ComputerName, strLannetraVersionPlusKey, _
                                          strDateForHeader)

@@ -312,9 +312,11 @@ namespace Rebex.Net
                 DeliveryStatusNotificationOriginalMessageMethod == DeliveryStatusNotificationOriginalMessageMethod.FullMessage ? DeliveryStatusNotificationType.Full
                 : DeliveryStatusNotificationOriginalMessageMethod == DeliveryStatusNotificationOriginalMessageMethod.HeadersOnly ? DeliveryStatusNotificationType.HeadersOnly
                 : DeliveryStatusNotificationType.Unspecified;
+            mClient.NoneAccepted = false;
             Run(SmtpState.Sending, () =>
             {
-                mClient.Send(FormatOptions.Default, message, sender, recipients, CancellationToken.None, new Progress(this));
+                try { mClient.Send(FormatOptions.Default, message, sender, recipients, CancellationToken.None, new Progress(this)); }
+                catch (SmtpCommandException) when (mClient.NoneAccepted) { }   // all refused, each one ignored: nothing is sent, no error
                 return 0;
             });
         }
@@ -349,6 +351,7 @@ namespace Rebex.Net
         {
             private readonly Smtp mOwner;
             public string EnvelopeId;
+            public bool NoneAccepted;
 
             public Client(Smtp owner, MailKit.IProtocolLogger logger) : base(logger) { mOwner = owner; }
 
@@ -360,9 +363,10 @@ namespace Rebex.Net
                 if (!e.Ignore) base.OnRecipientNotAccepted(message, mailbox, response);
             }
 
-            // every recipient was refused and the caller chose to go on: nothing is sent
+            // every recipient was refused and the caller chose to go on: MailKit resets the transaction
             protected override void OnNoRecipientsAccepted(MimeMessage message)
             {
+                NoneAccepted = true;
             }
 
             protected override string GetEnvelopeId(MimeMessage message)

@@ -78,6 +78,68 @@ Public Class Pop3AccountTests
     End Sub
 
     <Fact>
+    Public Sub DeliversDownloadedMessageToInternalServer()
+        Using oServer As New Pop3TestServer("user@example.org", Nothing), oSmtpServer As New SmtpTestServer()
+            oServer.AddMessage(RawMessage("Routed message", "Body to deliver"))
+            Dim oPop3 As New RenroLin.C_Pop3AccountRebex()
+            Dim oDone As New Done
+            Dim listSent As New List(Of Boolean)
+            AddHandler oPop3.EPop3ConnectDone, Sub(f, s) oDone.Raise(f, s)
+            AddHandler oPop3.EGetMsgDone, Sub(f, s, t) oDone.Raise(f, s)
+            AddHandler oPop3.ESendMsgDone, Sub(f, i, s) listSent.Add(f)
+            AddHandler oPop3.ESendMsgsDone, Sub(f, n, s) oDone.Raise(f AndAlso n = 1, s)
+
+            Dim strErr As String = String.Empty
+            oPop3.M_Pop3Connect(oServer.Host, oServer.Port, 0, "user@example.org", "any", RenroLin.C_SmtpClient.SSLOption.None, strErr)
+            oDone.WaitFor("connect")
+            Dim strSaved As String = IO.Path.GetTempFileName()
+            Assert.True(oPop3.M_GetMsg(1, strSaved, "1.0 TEST", "Tue, 15 Dec 2026 12:00:00 +0000", strErr), strErr)
+            oDone.WaitFor("get message")
+            Dim strSavedText As String = IO.File.ReadAllText(strSaved)
+            IO.File.Delete(strSaved)
+            Assert.StartsWith("Received: from 127.0.0.1/user@example.org by ", strSavedText)
+            Assert.Contains("+0000" & vbCrLf & "From: Sender <sender@example.org>" & vbCrLf, strSavedText)
+
+            oPop3.M_MsgClear()
+            Dim iMsg As Integer = oPop3.M_MsgAdd("<sender@example.org>", "a@internal.example,b@internal.example")
+            oPop3.M_MsgAddOrigMsg(iMsg, False)
+            oPop3.M_MsgAddHeader(iMsg, "X-Pmg-Routed-To", "a@internal.example, b@internal.example", False)
+            Assert.True(oPop3.M_SendMsgColl(oSmtpServer.Host, oSmtpServer.Port, RenroLin.C_SmtpClient.SSLOption.NoSSL, String.Empty, String.Empty,
+                                            RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None, 10, strErr), strErr)
+            oDone.WaitFor("send")
+            Assert.True(oDone.fOK, oDone.strMsg)
+            Assert.Equal({True}, listSent.ToArray())
+
+            Dim oReceived As ReceivedMessage = Assert.Single(oSmtpServer.Received)
+            Assert.Equal("sender@example.org", oReceived.MailFrom)
+            Assert.Equal({"a@internal.example", "b@internal.example"}, oReceived.RcptTo.ToArray())
+            Assert.StartsWith("Received: from 127.0.0.1/user@example.org by ", oReceived.Data)
+            Assert.Contains("X-Pmg-Routed-To: a@internal.example, b@internal.example" & vbCrLf, oReceived.Data)
+            Assert.EndsWith(vbCrLf & vbCrLf & "Body to deliver" & vbCrLf, oReceived.Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LoginDelayOfTheServerIsRespected()
+        Using oServer As New Pop3TestServer("user@example.org", "secret")
+            oServer.Capabilities.Add("LOGIN-DELAY 900")
+            Dim oPop3 As New RenroLin.C_Pop3AccountRebex()
+            Dim oDone As New Done
+            AddHandler oPop3.EPop3ConnectDone, Sub(f, s) oDone.Raise(f, s)
+
+            Dim strErr As String = String.Empty
+            oPop3.M_Pop3Connect(oServer.Host, oServer.Port, 60, "user@example.org", "secret", RenroLin.C_SmtpClient.SSLOption.None, strErr)
+            oDone.WaitFor("connect after 60 s")
+            Assert.False(oDone.fOK)
+            Assert.StartsWith("LOGIN-DELAY:", oDone.strMsg)
+
+            oPop3.M_Pop3Connect(oServer.Host, oServer.Port, 1000, "user@example.org", "secret", RenroLin.C_SmtpClient.SSLOption.None, strErr)
+            oDone.WaitFor("connect after 1000 s")
+            Assert.True(oDone.fOK, oDone.strMsg)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub WrongPasswordIsRefused()
         Using oServer As New Pop3TestServer("user@example.org", "secret")
             oServer.AddMessage(RawMessage("Kept", "Body"))

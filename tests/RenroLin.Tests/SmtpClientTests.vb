@@ -69,6 +69,47 @@ Public Class SmtpClientTests
     End Sub
 
     <Fact>
+    Public Sub RefusedRecipientIsReportedAndTheOtherGetsTheMessage()
+        Using oServer As New SmtpTestServer()
+            oServer.RefusedRecipients.Add("a@example.org")
+            Dim oSmtp As New RenroLin.C_SmtpClient()
+            Dim oSignal As New AutoResetEvent(False)
+            Dim fOK As Boolean, strMsg As String = Nothing
+            AddHandler oSmtp.EConnectDone, Sub(f, m, s) oSignal.Set()
+            AddHandler oSmtp.ESendMsgDone, Sub(f, s)
+                                               fOK = f : strMsg = s : oSignal.Set()
+                                           End Sub
+            Dim strErr As String = String.Empty
+            oSmtp.M_Connect("gateway.example.org", oServer.Host, oServer.Port, RenroLin.C_SmtpClient.SSLOption.NoSSL,
+                            String.Empty, String.Empty, RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None, 10, strErr)
+            Assert.True(oSignal.WaitOne(20000), "no connect event")
+
+            Dim strFile As String = Path.GetTempFileName()
+            Try
+                File.WriteAllText(strFile, MSG)
+                Dim shDsn As Short = 0
+                Dim arrTo As String() = {"<a@example.org>", "<b@example.org>"}
+                Assert.True(oSmtp.M_Send(strFile, "<sender@example.org>", arrTo, 30, shDsn, strErr), strErr)
+                Assert.True(oSignal.WaitOne(20000), "no send event")
+                Assert.True(fOK, strMsg)
+                Assert.True(oSmtp.PHasInvalidRecips)
+                Assert.Equal({"550 5.1.1 <a@example.org>: recipient refused", String.Empty}, oSmtp.ParrRctpToResults)
+                Assert.Equal("b@example.org", oSmtp.PstrValidRecipients)
+
+                'all refused: nothing is sent, and each recipient keeps the server's answer
+                arrTo = {"<a@example.org>"}
+                Assert.True(oSmtp.M_Send(strFile, "<sender@example.org>", arrTo, 30, shDsn, strErr), strErr)
+                Assert.True(oSignal.WaitOne(20000), "no send event")
+                Assert.False(fOK)
+                Assert.Equal({"550 5.1.1 <a@example.org>: recipient refused"}, oSmtp.ParrRctpToResults)
+            Finally
+                File.Delete(strFile)
+            End Try
+            Assert.Equal({"b@example.org"}, Assert.Single(oServer.Received).RcptTo.ToArray())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ServerThatDoesNotAnswerFailsTheConnect()
         Using oServer As New SilentServer()
             Dim oSmtp As New RenroLin.C_SmtpClient()

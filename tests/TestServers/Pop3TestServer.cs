@@ -19,7 +19,11 @@ namespace TestServers
         {
             User = user;
             Password = password;
+            Capabilities = new List<string> { "USER", "UIDL", "TOP" };
         }
+
+        /// <summary>The lines of the CAPA answer (e.g. add "LOGIN-DELAY 900").</summary>
+        public IList<string> Capabilities { get; private set; }
 
         public string User { get; private set; }
         public string Password { get; private set; }
@@ -54,7 +58,7 @@ namespace TestServers
                 switch (cmd)
                 {
                     case "CAPA":
-                        writer.WriteLine("+OK\r\nUSER\r\nUIDL\r\nTOP\r\n.");
+                        writer.WriteLine("+OK\r\n" + string.Join("\r\n", Capabilities) + "\r\n.");
                         break;
                     case "USER":
                         user = line.Substring(5);
