@@ -21,58 +21,55 @@ namespace TalneFen.Tests
                 .OrderBy(p => p.Name).Select(p => p.Name + "=" + p.GetValue(o)));
         }
 
+        static ConfigProg.CPmgConfig Load(ConfigFolder folder)
+        {
+            bool fSuccess;
+            string strLogMsgIdSource;
+            List<string> lstErr;
+            ConfigProg.CPmgConfig oPmgConfig = new ConfigProg.CPmgConfig(folder.PIniFile, folder.PFolder, false, out fSuccess, out strLogMsgIdSource, out lstErr);
+            Assert.True(fSuccess, lstErr == null ? null : string.Join("\n", lstErr));
+            return oPmgConfig;
+        }
+
         [Fact]
         public void AccountsRecipientsRuleAndRelay_SavedAndReadBack_AreEqual()
         {
             using (ConfigFolder folder = new ConfigFolder())
             {
-                CConfig oConfig = folder.NewConfig();
-                string strErr = string.Empty;
-                CPop3Accounts oAccounts = new CPop3Accounts(oConfig);
-                Assert.Equal(CConfig.FILEACCESSRESULT.Success, oAccounts.MFromFile(true, ref strErr));
-                CRecipients oRecipients = new CRecipients(oConfig, oAccounts);
-                Assert.Equal(CConfig.FILEACCESSRESULT.Success, oRecipients.MFromFile(true, ref strErr));
-                Assert.True(oAccounts.PListEmpty && oRecipients.PListEmpty);
+                // A new configuration folder loads with empty lists.
+                ConfigProg.CPmgConfig oPmg = Load(folder);
+                Assert.True(oPmg.PPop3Accounts.PListEmpty && oPmg.PRecipients.PListEmpty);
 
                 CPop3Account oSales = new CPop3Account { PPop3Server = "pop.isp.test", PintPop3Port = 995, PPop3UserName = "sales", PPop3Password = "s3cret",
                     PSslOption = C_SmtpClient.SSLOption.SSLImplicit, PstrComment = "Sales box", PintDaysBeforeDeleteMsg = 3, PVcheck = true, PfTooBigSendBounceMsg = true };
                 CPop3Account oInfo = new CPop3Account { PPop3Server = "pop.isp.test", PPop3UserName = "info", PPop3Password = "pw", PfDisable = true, PSubFolder = "in" };
-                oAccounts.PList.AddRange(new[] { oSales, oInfo });
-                oRecipients.PList.Add(new CRecipient(oConfig) { PSmtpAddress = "alice@corp.local", PPop3Account = oSales, PRoutingInfo = "alice;alice@isp.test", PDontDelete = true });
-                oRecipients.PList.Add(new CRecipient(oConfig) { PSmtpAddress = "bob@corp.local", PPop3Account = oInfo, PRoutingInfo = "*", PSendLogMessage = true });
-                oRecipients.PList.Add(new CRecipient(oConfig) { PSmtpAddress = "carol@corp.local", PPop3Account = oSales, PRoutingInfo = "carol", PMaxMessageSize = -1, PSendUnroutable = true });
-
-                CRules oRules = new CRules(oConfig, true, oAccounts, oRecipients);
-                oRules.M_FromXML(ref strErr, false);
-                oRules.PList.Add(new CRule { PstrDisplayname = "No programs", PWhere = CRule.Where.AttachmentName, PstrKeywords = ".exe;.scr",
-                    PPop3Account = oSales, PDest1 = oRecipients.PList[2], PWhatToSendDest1 = CRule.WhatToSend.Notify, PfDontDownload = true, PstrBounceMsg = "Refused." });
-                COutgoing oOutgoing = folder.NewOutgoing(oConfig, oRecipients);
-                oOutgoing.P_SmtpRelays.PList.Add(new CSmtpRelay { P_Domain = "corp.test", P_Server = "smtp.isp.test", P_Port = 587,
+                oPmg.PPop3Accounts.PList.AddRange(new[] { oSales, oInfo });
+                List<CRecipient> lstRecips = oPmg.PRecipients.PList;
+                lstRecips.Add(new CRecipient(oPmg.PConfig) { PSmtpAddress = "alice@corp.local", PPop3Account = oSales, PRoutingInfo = "alice;alice@isp.test", PDontDelete = true });
+                lstRecips.Add(new CRecipient(oPmg.PConfig) { PSmtpAddress = "bob@corp.local", PPop3Account = oInfo, PRoutingInfo = "*", PSendLogMessage = true });
+                lstRecips.Add(new CRecipient(oPmg.PConfig) { PSmtpAddress = "carol@corp.local", PPop3Account = oSales, PRoutingInfo = "carol", PMaxMessageSize = -1, PSendUnroutable = true });
+                oPmg.PRules.PList.Add(new CRule { PstrDisplayname = "No programs", PWhere = CRule.Where.AttachmentName, PstrKeywords = ".exe;.scr",
+                    PPop3Account = oSales, PDest1 = lstRecips[2], PWhatToSendDest1 = CRule.WhatToSend.Notify, PfDontDownload = true, PstrBounceMsg = "Refused." });
+                oPmg.POutgoing.P_SmtpRelays.PList.Add(new CSmtpRelay { P_Domain = "corp.test", P_Server = "smtp.isp.test", P_Port = 587,
                     P_enumSslOption = C_SmtpClient.SSLOption.SSLExplicit, P_DoLogin = CSmtpRelay.DoLogin.True, P_Login = "relayuser", P_Pwd = "relaypw" });
+                oPmg.PInternalMailServer.P_strSendIncomingTo = "127.0.0.1";
+                oPmg.PInternalMailServer.P_ServerType = CInternalMailServer.SmtpServerType.Exchange2016;
+                oPmg.PPop3Accounts.MSetLeaveUnroutableOnServerStatus(oPmg.PRecipients); // as done after each read
+                string strErr;
 
-                Assert.True(oAccounts.M_Pop3AccountsToFile(oRecipients), oAccounts.PSaveCSVErrMsg);
-                Assert.True(oRecipients.MToFile(), oRecipients.PSaveCSVErrMsg);
-                Assert.True(oRules.MToXml(), oRules.PSaveErrMsg);
-                Assert.True(oOutgoing.M_ToFile(), oOutgoing.PSaveErrMsg);
+                Assert.True(oPmg.MSave(out strErr), strErr);
 
-                CConfig oConfig2 = folder.NewConfig();
-                CPop3Accounts oAccounts2 = new CPop3Accounts(oConfig2);
-                Assert.Equal(CConfig.FILEACCESSRESULT.OK, oAccounts2.MFromFile(true, ref strErr));
-                CRecipients oRecipients2 = new CRecipients(oConfig2, oAccounts2);
-                Assert.Equal(CConfig.FILEACCESSRESULT.OK, oRecipients2.MFromFile(true, ref strErr));
-                CRules oRules2 = new CRules(oConfig2, true, oAccounts2, oRecipients2);
-                oRules2.M_FromXML(ref strErr, false);
-                Assert.Equal(string.Empty, strErr);
-                COutgoing oOutgoing2 = folder.NewOutgoing(oConfig2, oRecipients2);
-
-                Assert.Equal(oAccounts.PList.Select(Plain), oAccounts2.PList.Select(Plain));
-                Assert.Equal(oRecipients.PList.Select(Plain), oRecipients2.PList.Select(Plain));
-                Assert.Same(oAccounts2.PList[0], oRecipients2.PList[2].PPop3Account);
-                Assert.Equal(oRules.PList.Select(Plain), oRules2.PList.Select(Plain));
-                Assert.Same(oAccounts2.PList[0], oRules2.PList[0].PPop3Account);
-                Assert.Same(oRecipients2.PList[2], oRules2.PList[0].PDest1);
-                Assert.Equal(oOutgoing.P_SmtpRelays.PList.Select(Plain), oOutgoing2.P_SmtpRelays.PList.Select(Plain));
-                Assert.Equal("smtp.isp.test", oOutgoing2.P_SmtpRelays.M_GetRelay("<someone@Corp.test>").P_Server);
+                ConfigProg.CPmgConfig oPmg2 = Load(folder);
+                Assert.Equal(oPmg.PPop3Accounts.PList.Select(Plain), oPmg2.PPop3Accounts.PList.Select(Plain));
+                Assert.Equal(oPmg.PRecipients.PList.Select(Plain), oPmg2.PRecipients.PList.Select(Plain));
+                Assert.Same(oPmg2.PPop3Accounts.PList[0], oPmg2.PRecipients.PList[2].PPop3Account);
+                Assert.Equal(oPmg.PRules.PList.Select(Plain), oPmg2.PRules.PList.Select(Plain));
+                Assert.Same(oPmg2.PPop3Accounts.PList[0], oPmg2.PRules.PList[0].PPop3Account);
+                Assert.Same(oPmg2.PRecipients.PList[2], oPmg2.PRules.PList[0].PDest1);
+                Assert.Equal(oPmg.POutgoing.P_SmtpRelays.PList.Select(Plain), oPmg2.POutgoing.P_SmtpRelays.PList.Select(Plain));
+                Assert.Equal("smtp.isp.test", oPmg2.POutgoing.P_SmtpRelays.M_GetRelay("<someone@Corp.test>").P_Server);
+                Assert.Equal(Plain(oPmg.PInternalMailServer), Plain(oPmg2.PInternalMailServer));
+                Assert.Equal(new[] { "bob@corp.local" }, oPmg2.PRecipients.MGetRecips4SessionLog());
             }
         }
 
