@@ -208,6 +208,46 @@ namespace Rebex.Net
         public override string ToString() { return mText; }
     }
 
+    public class CommandSentEventArgs : EventArgs
+    {
+        internal CommandSentEventArgs(string command) { Command = command; }
+        public string Command { get; private set; }
+    }
+
+    public class ResponseReadEventArgs : EventArgs
+    {
+        internal ResponseReadEventArgs(string response) { Response = response; }
+        public string Response { get; private set; }
+    }
+
+    public class StateChangedEventArgs<TState> : EventArgs
+    {
+        internal StateChangedEventArgs(TState oldState, TState newState) { OldState = oldState; NewState = newState; }
+        public TState OldState { get; private set; }
+        public TState NewState { get; private set; }
+    }
+
+    public class TransferProgressEventArgs : EventArgs
+    {
+        internal TransferProgressEventArgs(long transferred, long sinceLast) { BytesTransferred = transferred; BytesSinceLastEvent = sinceLast; }
+        public long BytesTransferred { get; private set; }
+        public long BytesSinceLastEvent { get; private set; }
+    }
+
+    /// <summary>Hands MailKit's progress reports on as (bytes so far, bytes since the last report).</summary>
+    internal sealed class TransferProgress : MailKit.ITransferProgress
+    {
+        private readonly Action<long, long> mReport;
+        private long mLast;
+        public TransferProgress(Action<long, long> report) { mReport = report; }
+        public void Report(long bytesTransferred, long totalSize) { Report(bytesTransferred); }
+        public void Report(long bytesTransferred)
+        {
+            mReport(bytesTransferred, bytesTransferred - mLast);
+            mLast = bytesTransferred;
+        }
+    }
+
     public class NetworkSessionException : Exception
     {
         public NetworkSessionException(string message, Exception inner) : base(message, inner) { }

@@ -72,31 +72,10 @@ namespace Rebex.Net
         public Pop3MessageInfo this[int index] { get { return mList[index]; } }
     }
 
-    public class Pop3CommandSentEventArgs : EventArgs
-    {
-        internal Pop3CommandSentEventArgs(string command) { Command = command; }
-        public string Command { get; private set; }
-    }
-
-    public class Pop3ResponseReadEventArgs : EventArgs
-    {
-        internal Pop3ResponseReadEventArgs(string response) { Response = response; }
-        public string Response { get; private set; }
-    }
-
-    public class Pop3StateChangedEventArgs : EventArgs
-    {
-        internal Pop3StateChangedEventArgs(Pop3State oldState, Pop3State newState) { OldState = oldState; NewState = newState; }
-        public Pop3State OldState { get; private set; }
-        public Pop3State NewState { get; private set; }
-    }
-
-    public class Pop3TransferProgressEventArgs : EventArgs
-    {
-        internal Pop3TransferProgressEventArgs(long transferred, long sinceLast) { BytesTransferred = transferred; BytesSinceLastEvent = sinceLast; }
-        public long BytesTransferred { get; private set; }
-        public long BytesSinceLastEvent { get; private set; }
-    }
+    public class Pop3CommandSentEventArgs : CommandSentEventArgs { internal Pop3CommandSentEventArgs(string command) : base(command) { } }
+    public class Pop3ResponseReadEventArgs : ResponseReadEventArgs { internal Pop3ResponseReadEventArgs(string response) : base(response) { } }
+    public class Pop3StateChangedEventArgs : StateChangedEventArgs<Pop3State> { internal Pop3StateChangedEventArgs(Pop3State oldState, Pop3State newState) : base(oldState, newState) { } }
+    public class Pop3TransferProgressEventArgs : TransferProgressEventArgs { internal Pop3TransferProgressEventArgs(long transferred, long sinceLast) : base(transferred, sinceLast) { } }
 
     public class Pop3 : IDisposable
     {
@@ -221,7 +200,7 @@ namespace Rebex.Net
         private long CopyMessage(int sequenceNumber, Stream output, bool headersOnly)
         {
             long total = 0;
-            using (var input = mClient.GetStream(sequenceNumber - 1, headersOnly, CancellationToken.None, new Progress(this)))
+            using (var input = mClient.GetStream(sequenceNumber - 1, headersOnly, CancellationToken.None, new TransferProgress((t, d) => { var h = TransferProgress; if (h != null) h(this, new Pop3TransferProgressEventArgs(t, d)); })))
             {
                 var buffer = new byte[8192];
                 int n;
@@ -261,20 +240,6 @@ namespace Rebex.Net
         {
             if (mClient != null) mClient.Dispose();
             SetState(Pop3State.Disconnected);
-        }
-
-        private sealed class Progress : MailKit.ITransferProgress
-        {
-            private readonly Pop3 mOwner;
-            private long mLast;
-            public Progress(Pop3 owner) { mOwner = owner; }
-            public void Report(long bytesTransferred, long totalSize) { Report(bytesTransferred); }
-            public void Report(long bytesTransferred)
-            {
-                var h = mOwner.TransferProgress;
-                if (h != null) h(mOwner, new Pop3TransferProgressEventArgs(bytesTransferred, bytesTransferred - mLast));
-                mLast = bytesTransferred;
-            }
         }
     }
 }

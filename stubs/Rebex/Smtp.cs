@@ -92,31 +92,10 @@ namespace Rebex.Net
         public TlsVersion SslAllowedVersions { get; set; }
     }
 
-    public class SmtpCommandSentEventArgs : EventArgs
-    {
-        internal SmtpCommandSentEventArgs(string command) { Command = command; }
-        public string Command { get; private set; }
-    }
-
-    public class SmtpResponseReadEventArgs : EventArgs
-    {
-        internal SmtpResponseReadEventArgs(string response) { Response = response; }
-        public string Response { get; private set; }
-    }
-
-    public class SmtpStateChangedEventArgs : EventArgs
-    {
-        internal SmtpStateChangedEventArgs(SmtpState oldState, SmtpState newState) { OldState = oldState; NewState = newState; }
-        public SmtpState OldState { get; private set; }
-        public SmtpState NewState { get; private set; }
-    }
-
-    public class SmtpTransferProgressEventArgs : EventArgs
-    {
-        internal SmtpTransferProgressEventArgs(long transferred, long sinceLast) { BytesTransferred = transferred; BytesSinceLastEvent = sinceLast; }
-        public long BytesTransferred { get; private set; }
-        public long BytesSinceLastEvent { get; private set; }
-    }
+    public class SmtpCommandSentEventArgs : CommandSentEventArgs { internal SmtpCommandSentEventArgs(string command) : base(command) { } }
+    public class SmtpResponseReadEventArgs : ResponseReadEventArgs { internal SmtpResponseReadEventArgs(string response) : base(response) { } }
+    public class SmtpStateChangedEventArgs : StateChangedEventArgs<SmtpState> { internal SmtpStateChangedEventArgs(SmtpState oldState, SmtpState newState) : base(oldState, newState) { } }
+    public class SmtpTransferProgressEventArgs : TransferProgressEventArgs { internal SmtpTransferProgressEventArgs(long transferred, long sinceLast) : base(transferred, sinceLast) { } }
 
     public class SmtpRejectedRecipientEventArgs : EventArgs
     {
@@ -315,7 +294,7 @@ namespace Rebex.Net
             mClient.NoneAccepted = false;
             Run(SmtpState.Sending, () =>
             {
-                try { mClient.Send(FormatOptions.Default, message, sender, recipients, CancellationToken.None, new Progress(this)); }
+                try { mClient.Send(FormatOptions.Default, message, sender, recipients, CancellationToken.None, new TransferProgress((t, d) => { var h = TransferProgress; if (h != null) h(this, new SmtpTransferProgressEventArgs(t, d)); })); }
                 catch (SmtpCommandException) when (mClient.NoneAccepted) { }   // all refused, each one ignored: nothing is sent, no error
                 return 0;
             });
@@ -383,20 +362,6 @@ namespace Rebex.Net
                 if ((c & DeliveryStatusNotificationConditions.Failure) != 0) n |= DeliveryStatusNotification.Failure;
                 if ((c & DeliveryStatusNotificationConditions.Delay) != 0) n |= DeliveryStatusNotification.Delay;
                 return n;
-            }
-        }
-
-        private sealed class Progress : MailKit.ITransferProgress
-        {
-            private readonly Smtp mOwner;
-            private long mLast;
-            public Progress(Smtp owner) { mOwner = owner; }
-            public void Report(long bytesTransferred, long totalSize) { Report(bytesTransferred); }
-            public void Report(long bytesTransferred)
-            {
-                var h = mOwner.TransferProgress;
-                if (h != null) h(mOwner, new SmtpTransferProgressEventArgs(bytesTransferred, bytesTransferred - mLast));
-                mLast = bytesTransferred;
             }
         }
     }

@@ -1,4 +1,3 @@
-Imports System.Threading
 Imports TestServers
 Imports Xunit
 
@@ -16,23 +15,6 @@ Public Class Pop3AccountTests
                "Date: Mon, 14 Dec 2026 10:00:00 +0000" & vbCrLf & vbCrLf &
                strBody & vbCrLf
     End Function
-
-    ''' <summary>Waits for the next Done event of a call and gives its result.</summary>
-    Private Class Done
-        Private ReadOnly moSignal As New AutoResetEvent(False)
-        Public fOK As Boolean
-        Public strMsg As String
-
-        Public Sub Raise(ByVal fResult As Boolean, ByVal strText As String)
-            fOK = fResult
-            strMsg = strText
-            moSignal.Set()
-        End Sub
-
-        Public Sub WaitFor(ByVal strWhat As String)
-            Assert.True(moSignal.WaitOne(20000), "no event after " & strWhat)
-        End Sub
-    End Class
 
     <Fact>
     Public Sub DownloadsTwoMessagesAndDeletesThem()

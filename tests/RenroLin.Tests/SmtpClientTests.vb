@@ -1,5 +1,4 @@
 Imports System.IO
-Imports System.Threading
 Imports TestServers
 Imports Xunit
 
@@ -21,45 +20,50 @@ Public Class SmtpClientTests
         ".line with a leading dot" & vbCrLf &
         "Last line" & vbCrLf
 
+    Private ReadOnly moSmtp As New RenroLin.C_SmtpClient()
+    Private ReadOnly moDone As New Done
+
+    Public Sub New()
+        AddHandler moSmtp.EConnectDone, Sub(f, m, s) moDone.Raise(f, s)
+        AddHandler moSmtp.ESendMsgDone, Sub(f, s) moDone.Raise(f, s)
+        AddHandler moSmtp.EDisconnectDone, Sub(f, s) moDone.Raise(f, s)
+    End Sub
+
+    Private Sub Connect(ByVal oServer As LineServer, ByVal intTimeoutSecs As Integer)
+        Dim strErr As String = String.Empty
+        Assert.True(moSmtp.M_Connect("gateway.example.org", oServer.Host, oServer.Port, RenroLin.C_SmtpClient.SSLOption.NoSSL,
+                                     String.Empty, String.Empty, RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None, intTimeoutSecs, strErr), strErr)
+        moDone.WaitFor("connect")
+    End Sub
+
+    ''' <summary>Sends MSG from a queue file to the envelope and waits for the result.</summary>
+    Private Sub Send(ByVal strEnvelopeFrom As String, ByVal arrTo As String())
+        Dim strFile As String = Path.GetTempFileName()
+        Try
+            File.WriteAllText(strFile, MSG)
+            Dim shDsn As Short = 0
+            Dim strErr As String = String.Empty
+            Assert.True(moSmtp.M_Send(strFile, strEnvelopeFrom, arrTo, 30, shDsn, strErr), strErr)
+            moDone.WaitFor("send")
+        Finally
+            File.Delete(strFile)
+        End Try
+    End Sub
+
     <Fact>
     Public Sub SendsOneMessageToTwoRecipients()
         Using oServer As New SmtpTestServer()
-            Dim oSmtp As New RenroLin.C_SmtpClient()
-            Dim oSignal As New AutoResetEvent(False)
-            Dim fOK As Boolean, strMsg As String = Nothing
-            AddHandler oSmtp.EConnectDone, Sub(f, m, s)
-                                               fOK = f : strMsg = s : oSignal.Set()
-                                           End Sub
-            AddHandler oSmtp.ESendMsgDone, Sub(f, s)
-                                               fOK = f : strMsg = s : oSignal.Set()
-                                           End Sub
-            AddHandler oSmtp.EDisconnectDone, Sub(f, s)
-                                                  fOK = f : strMsg = s : oSignal.Set()
-                                              End Sub
+            Connect(oServer, 10)
+            Assert.True(moDone.fOK, moDone.strMsg)
+            Send("<sender@example.org> RET=HDRS", {"<a@example.org>", "<b@example.org> NOTIFY=FAILURE"})
+            Assert.True(moDone.fOK, moDone.strMsg)
+            Assert.True(moSmtp.PHasValidRecips)
+            Assert.False(moSmtp.PHasInvalidRecips)
+            Assert.Equal("a@example.org, b@example.org", moSmtp.PstrValidRecipients)
 
             Dim strErr As String = String.Empty
-            Assert.True(oSmtp.M_Connect("gateway.example.org", oServer.Host, oServer.Port, RenroLin.C_SmtpClient.SSLOption.NoSSL,
-                                        String.Empty, String.Empty, RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None, 10, strErr), strErr)
-            Assert.True(oSignal.WaitOne(20000), "no connect event")
-            Assert.True(fOK, strMsg)
-
-            Dim strFile As String = Path.GetTempFileName()
-            Try
-                File.WriteAllText(strFile, MSG)
-                Dim arrTo As String() = {"<a@example.org>", "<b@example.org> NOTIFY=FAILURE"}
-                Dim shDsn As Short = 0
-                Assert.True(oSmtp.M_Send(strFile, "<sender@example.org> RET=HDRS", arrTo, 30, shDsn, strErr), strErr)
-                Assert.True(oSignal.WaitOne(20000), "no send event")
-                Assert.True(fOK, strMsg)
-            Finally
-                File.Delete(strFile)
-            End Try
-            Assert.True(oSmtp.PHasValidRecips)
-            Assert.False(oSmtp.PHasInvalidRecips)
-            Assert.Equal("a@example.org, b@example.org", oSmtp.PstrValidRecipients)
-
-            Assert.True(oSmtp.M_Disconnect(strErr), strErr)
-            Assert.True(oSignal.WaitOne(20000), "no disconnect event")
+            Assert.True(moSmtp.M_Disconnect(strErr), strErr)
+            moDone.WaitFor("disconnect")
 
             Dim oReceived As ReceivedMessage = Assert.Single(oServer.Received)
             Assert.Equal("sender@example.org", oReceived.MailFrom)
@@ -72,39 +76,17 @@ Public Class SmtpClientTests
     Public Sub RefusedRecipientIsReportedAndTheOtherGetsTheMessage()
         Using oServer As New SmtpTestServer()
             oServer.RefusedRecipients.Add("a@example.org")
-            Dim oSmtp As New RenroLin.C_SmtpClient()
-            Dim oSignal As New AutoResetEvent(False)
-            Dim fOK As Boolean, strMsg As String = Nothing
-            AddHandler oSmtp.EConnectDone, Sub(f, m, s) oSignal.Set()
-            AddHandler oSmtp.ESendMsgDone, Sub(f, s)
-                                               fOK = f : strMsg = s : oSignal.Set()
-                                           End Sub
-            Dim strErr As String = String.Empty
-            oSmtp.M_Connect("gateway.example.org", oServer.Host, oServer.Port, RenroLin.C_SmtpClient.SSLOption.NoSSL,
-                            String.Empty, String.Empty, RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None, 10, strErr)
-            Assert.True(oSignal.WaitOne(20000), "no connect event")
+            Connect(oServer, 10)
+            Send("<sender@example.org>", {"<a@example.org>", "<b@example.org>"})
+            Assert.True(moDone.fOK, moDone.strMsg)
+            Assert.True(moSmtp.PHasInvalidRecips)
+            Assert.Equal({"550 5.1.1 <a@example.org>: recipient refused", String.Empty}, moSmtp.ParrRctpToResults)
+            Assert.Equal("b@example.org", moSmtp.PstrValidRecipients)
 
-            Dim strFile As String = Path.GetTempFileName()
-            Try
-                File.WriteAllText(strFile, MSG)
-                Dim shDsn As Short = 0
-                Dim arrTo As String() = {"<a@example.org>", "<b@example.org>"}
-                Assert.True(oSmtp.M_Send(strFile, "<sender@example.org>", arrTo, 30, shDsn, strErr), strErr)
-                Assert.True(oSignal.WaitOne(20000), "no send event")
-                Assert.True(fOK, strMsg)
-                Assert.True(oSmtp.PHasInvalidRecips)
-                Assert.Equal({"550 5.1.1 <a@example.org>: recipient refused", String.Empty}, oSmtp.ParrRctpToResults)
-                Assert.Equal("b@example.org", oSmtp.PstrValidRecipients)
-
-                'all refused: nothing is sent, and each recipient keeps the server's answer
-                arrTo = {"<a@example.org>"}
-                Assert.True(oSmtp.M_Send(strFile, "<sender@example.org>", arrTo, 30, shDsn, strErr), strErr)
-                Assert.True(oSignal.WaitOne(20000), "no send event")
-                Assert.False(fOK)
-                Assert.Equal({"550 5.1.1 <a@example.org>: recipient refused"}, oSmtp.ParrRctpToResults)
-            Finally
-                File.Delete(strFile)
-            End Try
+            'all refused: nothing is sent, and each recipient keeps the server's answer
+            Send("<sender@example.org>", {"<a@example.org>"})
+            Assert.False(moDone.fOK)
+            Assert.Equal({"550 5.1.1 <a@example.org>: recipient refused"}, moSmtp.ParrRctpToResults)
             Assert.Equal({"b@example.org"}, Assert.Single(oServer.Received).RcptTo.ToArray())
         End Using
     End Sub
@@ -112,19 +94,9 @@ Public Class SmtpClientTests
     <Fact>
     Public Sub ServerThatDoesNotAnswerFailsTheConnect()
         Using oServer As New SilentServer()
-            Dim oSmtp As New RenroLin.C_SmtpClient()
-            Dim oSignal As New AutoResetEvent(False)
-            Dim fOK As Boolean = True, strMsg As String = Nothing
-            AddHandler oSmtp.EConnectDone, Sub(f, m, s)
-                                               fOK = f : strMsg = s : oSignal.Set()
-                                           End Sub
-
-            Dim strErr As String = String.Empty
-            Assert.True(oSmtp.M_Connect("gateway.example.org", oServer.Host, oServer.Port, RenroLin.C_SmtpClient.SSLOption.NoSSL,
-                                        String.Empty, String.Empty, RenroLin.C_SmtpClient.LannetraSmtpAuthentication.None, 2, strErr), strErr)
-            Assert.True(oSignal.WaitOne(20000), "no connect event")
-            Assert.False(fOK)
-            Assert.Contains("(Connect, Rbx)", strMsg)
+            Connect(oServer, 2)
+            Assert.False(moDone.fOK)
+            Assert.Contains("(Connect, Rbx)", moDone.strMsg)
         End Using
     End Sub
 End Class
