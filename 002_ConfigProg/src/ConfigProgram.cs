@@ -135,7 +135,7 @@ namespace ConfigProg {
                 string strErrMsg;
                 // A successful stop exits silently. Only failures, whether reported or thrown,
                 // show a message that closes by itself after ten seconds.
-                if (uctlDashboard.ControlPmgService(fNewStatusIsRunning: false, strErrMsg: out strErrMsg)) {
+                if (uctlDashboard.ControlPmgService(fStartStopBar: false, strErrMsg: out strErrMsg)) {
                     return;
                 } else {
                     AutoClosingMessageBox.Show(string.Format("Service could not be stopped: {0}", strErrMsg), Properties.Resources.PROGRAM_Title, MessageBoxIcon.Error, 10000);

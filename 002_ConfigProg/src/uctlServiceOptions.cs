@@ -6,6 +6,7 @@ using System.Drawing;
 using System.Net;
 using System.Net.Sockets;
 using TalneFen;
+using GenUtilB;
 using Remote_Control;
 
 using AsyncClientServerLib.Client;

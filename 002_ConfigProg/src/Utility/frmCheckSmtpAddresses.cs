@@ -7,7 +7,6 @@ using System.Windows.Forms;
 using ConfigProg.Properties;
 using GenUtil;
 using TalneFen;
-using PmgIncoming;
 
 namespace ConfigProg.Utility
 {

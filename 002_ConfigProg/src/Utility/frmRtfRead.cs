@@ -29,7 +29,7 @@ namespace ConfigProg.Utility
 		private void InitializeComponent()
 		{
 			ComponentResourceManager resources = new ComponentResourceManager(typeof(frmRtfRead));
-			this.rtbLicenseAgreement = new ConfigProg.Utility.RtbWithEdit();
+			this.rtbLicenseAgreement = new ConfigProg.RtbWithEdit();
 			this.SuspendLayout();
 			// 
 			// rtbLicenseAgreement

@@ -125,8 +125,8 @@ namespace ConfigProg.Utility
 				CRoutingLogic.CalcExchDestination(0, this.moPmgConfig.POptions, this.moPmgConfig.PRecipients, this.moPop3Account, 
 					this.moPmgConfig.PPop3Accounts,
 					this.moPop3ClientWithMsg, false, this.moPop3ClientWithMsg.get_PIncSubject(false),
-					0, out strDestExch, out strRawAddress, out plstrRecipientsUnknownToPmgOrCompanyLeft, out plstrAddreseeLeftTheCompany, out iRecipInd, out fMsgWillBeDeleted, out arRejects,
-					String.Empty, out strFirstAddressee, out fAmbiguous, out iMatchCount, out fCannotBeRouted, null, null);
+					0, ref strDestExch, ref strRawAddress, ref plstrRecipientsUnknownToPmgOrCompanyLeft, ref plstrAddreseeLeftTheCompany, ref iRecipInd, ref fMsgWillBeDeleted, ref arRejects,
+					String.Empty, ref strFirstAddressee, ref fAmbiguous, ref iMatchCount, ref fCannotBeRouted, null, null);
 
 				if (!String.IsNullOrEmpty(strDestExch))
 				{

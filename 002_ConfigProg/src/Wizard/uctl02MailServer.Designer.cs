@@ -38,11 +38,11 @@ namespace ConfigProg.Wizard
 			this.lbHostName = new System.Windows.Forms.Label();
 			this.txtSendIncomingTo = new System.Windows.Forms.TextBox();
 			this.lbPassword = new System.Windows.Forms.Label();
-			this.uctlSmtpPwd = new ConfigProg.Utility.uctlPassword();
+			this.uctlSmtpPwd = new ConfigProg.uctlPassword();
 			this.lbUsername = new System.Windows.Forms.Label();
 			this.txtSmtpUser = new System.Windows.Forms.TextBox();
 			this.chkSmtpAuth = new System.Windows.Forms.CheckBox();
-			this.uctlSSL = new ConfigProg.Utility.uctlSSL();
+			this.uctlSSL = new ConfigProg.uctlSSL();
 			this.cmdTryConnection = new System.Windows.Forms.Button();
 			this.groupboxConnectToPort = new System.Windows.Forms.GroupBox();
 			this.txtSendIncomingToPortSpec = new System.Windows.Forms.TextBox();
@@ -251,11 +251,11 @@ namespace ConfigProg.Wizard
 		private System.Windows.Forms.Label lbHostName;
 		private System.Windows.Forms.TextBox txtSendIncomingTo;
 		private System.Windows.Forms.Label lbPassword;
-		private ConfigProg.Utility.uctlPassword uctlSmtpPwd;
+		private ConfigProg.uctlPassword uctlSmtpPwd;
 		private System.Windows.Forms.Label lbUsername;
 		private System.Windows.Forms.TextBox txtSmtpUser;
 		private System.Windows.Forms.CheckBox chkSmtpAuth;
-		private ConfigProg.Utility.uctlSSL uctlSSL;
+		private ConfigProg.uctlSSL uctlSSL;
 		private System.Windows.Forms.Button cmdTryConnection;
 		private System.Windows.Forms.GroupBox groupboxConnectToPort;
 		private System.Windows.Forms.TextBox txtSendIncomingToPortSpec;

@@ -3,7 +3,7 @@ using System.Collections.Generic;
 using System.Drawing;
 using System.Windows.Forms;
 using TalneFen;
-using TalneFen.CInternalMailServer;
+using static TalneFen.CInternalMailServer;
 using GenUtilC;
 using ConfigProg.Utility;
 using ConfigProg.Properties;

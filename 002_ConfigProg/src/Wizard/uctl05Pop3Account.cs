@@ -1,7 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
-using WizardHost;
+using CWizConfig = ConfigProg.Wizard.WizardHost.CWizConfig;
 using GenUtilC;
 using TalneFen;
 using ConfigProg.Utility;
