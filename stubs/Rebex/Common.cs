@@ -99,7 +99,7 @@ namespace Rebex
         public void LogClient(byte[] buffer, int offset, int count)
         {
             var w = mWriter();
-            if (w != null) w.Write(LogLevel.Verbose, mType, 0, "Info", "Sent", buffer, offset, count);
+            if (w != null) w.Write(LogLevel.Debug, mType, 0, "Info", "Sent", buffer, offset, count);
             string text = Encoding.ASCII.GetString(buffer, offset, count);
             if (mInData)
             {
@@ -118,7 +118,7 @@ namespace Rebex
         public void LogServer(byte[] buffer, int offset, int count)
         {
             var w = mWriter();
-            if (w != null) w.Write(LogLevel.Verbose, mType, 0, "Info", "Received", buffer, offset, count);
+            if (w != null) w.Write(LogLevel.Debug, mType, 0, "Info", "Received", buffer, offset, count);
             mServerLine.Append(Encoding.ASCII.GetString(buffer, offset, count));
             string all = mServerLine.ToString();
             int end = all.LastIndexOf("\r\n", StringComparison.Ordinal);
