@@ -42,6 +42,11 @@ namespace TalneFen.Tests
                 Assert.Equal(datQueued.AddDays(1), oQueue2.FindItem("pmgabcdefg2.tmp").P_FreezeUntil);
                 Assert.Equal(COblavikSmtpMsg.Notification.Error, oQueue2.P_List[2].P_SendNotification);
                 Assert.Equal(500000, oQueue2.P_List[2].P_SendNotificationSizeLimit);
+                // The notifications take subject and sender from the message file itself.
+                System.IO.File.WriteAllText(oQueue2.P_List[0].P_FileName, "From: =?utf-8?Q?J=C3=BCrg?= <jurg@corp.local>\r\nSubject: =?utf-8?Q?Gr=C3=BC=C3=9Fe?= aus Bern\r\n\r\nBody\r\n");
+                Assert.Equal("Grüße aus Bern", oQueue2.P_List[0].P_CompleteSubject);
+                Assert.Equal("jurg@corp.local", oQueue2.P_List[0].P_FromInMsg);
+                Assert.Equal("Subject 2", oQueue2.P_List[1].P_CompleteSubject);
             }
         }
 

@@ -54,9 +54,9 @@ namespace TalneFen
             PlistDeleteHeaders = strHeaders.Length == 0 ? null : new List<string>(strHeaders.Split(new[] { CConfig.SEP_List }, StringSplitOptions.RemoveEmptyEntries));
             PCapaLoginDelayRespect = oIni.ReadBoolean(SECTION, "Respect LOGIN-DELAY", true);
             PfUseResentToHeader = oIni.ReadBoolean(SECTION, "Use Resent-To header", true);
-            PPrefixUnknownInDomain = oIni.ReadString(SECTION, "Prefix unknown in domain", "[Unknown] ");
-            PPrefixUnroutable = oIni.ReadString(SECTION, "Prefix unroutable", "[Unroutable] ");
-            PPrefixLeftCompany = oIni.ReadString(SECTION, "Prefix left company", "[Left] ");
+            PPrefixUnknownInDomain = oIni.ReadString(SECTION, "Prefix unknown in domain", "Unknown address");
+            PPrefixUnroutable = oIni.ReadString(SECTION, "Prefix unroutable", "Unroutable");
+            PPrefixLeftCompany = oIni.ReadString(SECTION, "Prefix left company", "Left the organisation");
         }
 
         public bool M_OptionsToFile()
