@@ -172,7 +172,9 @@ namespace Rebex.Mail
         internal MailMessage(MimeKit.MimeMessage mime) { Mime = mime; }
 
         /// <summary>MimeKit reads every header leniently and reports none as unparsable, so this is not raised.</summary>
+#pragma warning disable CS0067
         public event EventHandler<MimeUnparsableHeaderEventArgs> UnparsableHeader;
+#pragma warning restore CS0067
 
         public MimeOptions Options { get; set; }
         public string EnvelopeId { get; set; }
