@@ -29,6 +29,8 @@ namespace TalneFen.Tests
                 }
                 oQueue.P_List[1].P_FreezeUntil = datQueued.AddDays(1);
                 oQueue.P_List[2].P_SendNotificationSet("3,500000");
+                oQueue.P_List[0].P_RcptToResultAdd("250 2.1.5 OK");
+                oQueue.P_List[0].P_RcptToResultAdd("451 4.3.0 try again later");
                 List<string> lstErr = new List<string>();
                 int intCount = 0;
 
@@ -42,6 +44,7 @@ namespace TalneFen.Tests
                 Assert.Equal(datQueued.AddDays(1), oQueue2.FindItem("pmgabcdefg2.tmp").P_FreezeUntil);
                 Assert.Equal(COblavikSmtpMsg.Notification.Error, oQueue2.P_List[2].P_SendNotification);
                 Assert.Equal(500000, oQueue2.P_List[2].P_SendNotificationSizeLimit);
+                Assert.Equal("451 4.3.0 try again later", oQueue2.P_List[0].MSmtpResults_GetFirstTempError(true));
                 // The notifications take subject and sender from the message file itself.
                 System.IO.File.WriteAllText(oQueue2.P_List[0].P_FileName, "From: =?utf-8?Q?J=C3=BCrg?= <jurg@corp.local>\r\nSubject: =?utf-8?Q?Gr=C3=BC=C3=9Fe?= aus Bern\r\n\r\nBody\r\n");
                 Assert.Equal("Grüße aus Bern", oQueue2.P_List[0].P_CompleteSubject);

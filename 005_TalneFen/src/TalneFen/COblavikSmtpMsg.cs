@@ -299,13 +299,13 @@ namespace TalneFen {
         public string MSmtpResults_GetFirstTempError(bool fReturnEmptyIfNotAvail)
         {
             string strTempError = null;
-            bool fReplyIsPermanentError = false;
+            bool fReplyIsTemporaryError = false;
             if (this.P_RcptToResult != null) {
                 foreach (string strRcptResult in this.P_RcptToResult) {
-                    // Returns the first result whose reply code is not a permanent error. Later
+                    // Returns the first result whose reply code is a temporary (4xx) error. Later
                     // results are not looked at.
-                    GenUtilC.CInetMail.GetReplyCode(strRcptResult, out fReplyIsPermanentError);
-                    if (!fReplyIsPermanentError) {
+                    GenUtilC.CInetMail.GetReplyCode(strRcptResult, out fReplyIsTemporaryError);
+                    if (fReplyIsTemporaryError) {
                         strTempError = strRcptResult;
                         break;
                     }
