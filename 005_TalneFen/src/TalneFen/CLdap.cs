@@ -111,7 +111,26 @@ namespace TalneFen
     {
         public void M_ConnectAndSearch(string strHost, int intPort, string strCriterion)
         {
-            Search(string.Format("LDAP://{0}:{1}", strHost, intPort), AuthenticationTypes.Anonymous, "(mail=*)", strCriterion, "mail", null);
+            string strServer = string.Format("LDAP://{0}:{1}", strHost, intPort);
+            // The search starts at the directory's first naming context; Domino may announce none, then at the root.
+            string strBase = string.Empty;
+            try
+            {
+                using (DirectoryEntry oRoot = new DirectoryEntry(strServer, null, null, AuthenticationTypes.Anonymous))
+                using (DirectorySearcher oRootDse = new DirectorySearcher(oRoot, "(objectClass=*)", new[] { "namingContexts" }, SearchScope.Base))
+                {
+                    SearchResult result = oRootDse.FindOne();
+                    if (result != null && result.Properties.Contains("namingContexts") && result.Properties["namingContexts"].Count > 0)
+                    {
+                        strBase = "/" + result.Properties["namingContexts"][0];
+                    }
+                }
+            }
+            catch (Exception)
+            {
+                // no root DSE: the search below reports the connection error
+            }
+            Search(strServer + strBase, AuthenticationTypes.Anonymous, "(mail=*)", strCriterion, "mail", null);
         }
     }
 }
