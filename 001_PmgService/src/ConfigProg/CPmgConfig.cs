@@ -19,6 +19,7 @@ namespace ConfigProg
         public COutgoing POutgoing;
         public CServiceData PServiceData;
         public CSmtpAddresses PSmtpAddresses;
+        public CUIConfig PUiConfig = new CUIConfig();
 
         private bool mfSlashI;
 
