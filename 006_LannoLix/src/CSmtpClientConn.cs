@@ -942,7 +942,7 @@ namespace LannoLix
             try
             {
                 FileStream fs = new FileStream(this.moCurrentMsg.P_FileName, FileMode.Create, FileAccess.Write, FileShare.Read);
-                this.mtextwrOblavikMsg = new StreamWriter(fs);
+                this.mtextwrOblavikMsg = new StreamWriter(fs) { NewLine = "\r\n" };
                 // The client address appears in the header only in debug mode.
                 string strIpAddress = mParms.PDebug ? string.Format(" ([{0}])", GetIpAddress(mtcpClient.Client.RemoteEndPoint)) : string.Empty;
                 string strMsg = "Received: " +

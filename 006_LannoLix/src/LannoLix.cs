@@ -1,7 +1,7 @@
 using System.Net.Sockets;
 
 using GenUtilC.GenRex;
-using talnefen;
+using TalneFen;
 
 namespace LannoLix
 {
