@@ -98,9 +98,10 @@ namespace GenUtilC
             frm.BringToFront();
         }
 
+        /// <summary>The program's full path: one instance per installed program.</summary>
         private static string ProgramName()
         {
-            return Path.GetFileNameWithoutExtension(CUtil.ExeFullPath());
+            return CUtil.ExeFullPath();
         }
     }
 
