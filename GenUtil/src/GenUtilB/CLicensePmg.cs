@@ -18,11 +18,10 @@ namespace GenUtilB
         public const string CONST_Never = "never";
         public const string CONST_NoLimit = "no limit";
 
-        /// <summary>Registry key and licence-file section of a product.</summary>
+        /// <summary>Registry key of the products; key name in a licence file; licence file in the program folder.</summary>
         protected const string REG_Company = @"SOFTWARE\Belbedor\";
         protected const string INI_LicKey = "LICSTR";
-        protected const string INI_SupportContract = "SUPPORT";
-        public const string LicenceFileName = "license.ini";
+        protected const string LicenceFileName = "license.ini";
 
         /// <summary>Number of POP3 accounts and recipients allowed; 0 means no limit.</summary>
         public int P_NombreLicences { get; set; }

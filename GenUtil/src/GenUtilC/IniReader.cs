@@ -162,7 +162,7 @@ namespace GenUtilC
                 if (!string.Equals(s.Substring(0, intEq).Trim(), strKey, StringComparison.OrdinalIgnoreCase)) continue;
                 intIndex = i;
                 string strValue = s.Substring(intEq + 1).Trim();
-                if (strValue.Length >= 2 && (strValue[0] == '"' || strValue[0] == '\'') && strValue[strValue.Length - 1] == strValue[0])
+                if (strValue.Length >= 2 && strValue[0] == '"' && strValue[strValue.Length - 1] == '"')
                     strValue = strValue.Substring(1, strValue.Length - 2);
                 return strValue;
             }
