@@ -129,7 +129,9 @@ namespace ConfigProg.Tests
             Form = new frmConfigMain(oCfg, false);
             Form.StartPosition = FormStartPosition.Manual;
             Form.Show();
-            Pump();
+            // the Dashboard opens from the Shown event
+            for (int i = 0; i < 30 && Field<SplitContainer>(Form, "splitMain").Panel2.Controls.Count == 0; i++)
+                Pump();
         }
 
         /// <summary>The page shown on the right.</summary>
