@@ -1,0 +1,117 @@
+using System;
+using System.IO;
+using System.Linq;
+using TalneFen;
+using TestServers;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace Outgoing.Tests
+{
+    public class OutgoingTests
+    {
+        [Fact]
+        public void MessageForTwoOutsideRecipients_ReachesRelay_AndLeavesQueue()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, oRelay.Port, true))
+            {
+                oService.Send("Quarterly figures", "bob@outside.test", "carol@else.test");
+
+                Assert.True(oService.Wait(() => oRelay.Received.Count == 1 && oService.PQueue.Length == 0, 60), "not sent or still queued");
+                ReceivedMessage oSent = oRelay.Received[0];
+                Assert.Equal(OutgoingService.SENDER, oSent.MailFrom);
+                Assert.Equal(new[] { "bob@outside.test", "carol@else.test" }, oSent.RcptTo);
+                Assert.Contains("Subject: Quarterly figures", oSent.Data);
+                Assert.Empty(oInternal.Received);
+                // The queue index is rewritten without the message; the Outgoing log lists it.
+                string strIndex = oService.PConfig.POutgoing.P_OutQFileXML;
+                Assert.True(oService.Wait(() => File.Exists(strIndex) && !File.ReadAllText(strIndex).Contains("outside.test"), 30), "queue index not rewritten");
+                string strLog = string.Join("\n", Directory.GetFiles(oService.PLogFolder).Select(File.ReadAllText));
+                Assert.Contains("bob@outside.test", strLog);
+                Assert.Contains("Quarterly figures", strLog);
+            }
+        }
+
+        [Fact]
+        public void RelayRefusingARecipient_BouncesToTheSender()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, oRelay.Port, true))
+            {
+                oRelay.RefusedRecipients.Add("nobody@outside.test");
+                oService.Send("Invitation", "bob@outside.test", "nobody@outside.test");
+
+                Assert.True(oService.Wait(() => oInternal.Received.Count == 1 && oService.PQueue.Length == 0, 60), "no bounce or still queued");
+                Assert.Equal(new[] { "bob@outside.test" }, oRelay.Received.Single().RcptTo);
+                ReceivedMessage oBounce = oInternal.Received[0];
+                Assert.Equal(new[] { OutgoingService.SENDER }, oBounce.RcptTo);
+                Assert.Equal(string.Empty, oBounce.MailFrom);
+                Assert.Contains("nobody@outside.test", oBounce.Data);
+                Assert.Contains("Invitation", oBounce.Data);
+            }
+        }
+
+        [Fact]
+        public void DeleteAndFreezeRequests_RemoveOneMessageAndHoldAnother()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, OutgoingService.FreePort(), false))
+            {
+                oService.Send("To delete", "bob@outside.test");
+                oService.Send("To freeze", "bob@outside.test");
+                Assert.True(oService.Wait(() => oService.PQueue.Length == 2, 30), "not queued");
+                COblavikSmtpMsg oDelete = oService.PQueue.Single(m => m.P_CompleteSubject == "To delete");
+                COblavikSmtpMsg oFreeze = oService.PQueue.Single(m => m.P_CompleteSubject == "To freeze");
+                DateTime datUntil = DateTime.Today.AddDays(2).AddHours(9);
+                // As the queue manager writes them (PmgDelFromQ.xml).
+                var oRequests = new CMsgsToDeleteFreeze(oService.PConfig.POutgoing);
+                oRequests.AddToList(new CMsgToDelete { P_FileKey = oDelete.P_FileKey, P_Admin = "admin" });
+                oRequests.AddToList(new CMsgToFreeze(oFreeze.P_FileKey, datUntil));
+                string strErr;
+                oRequests.M_ToXML(out strErr);
+                Assert.Equal(string.Empty, strErr);
+
+                Assert.True(oService.Wait(() => oService.PQueue.Length == 1 && oInternal.Received.Count == 1, 60), "not removed");
+                Assert.False(File.Exists(oDelete.P_FileName));
+                Assert.Same(oFreeze, oService.PQueue.Single());
+                Assert.True(oFreeze.P_IsFrozen);
+                Assert.Equal(datUntil, oFreeze.P_FreezeUntil);
+                Assert.False(File.Exists(oService.PConfig.POutgoing.PDelFromOutQXML));
+                // The sender is told who removed the message.
+                Assert.Equal(new[] { OutgoingService.SENDER }, oInternal.Received[0].RcptTo);
+                Assert.Contains("To delete", oInternal.Received[0].Data);
+                Assert.Contains("admin", oInternal.Received[0].Data);
+            }
+        }
+
+        [Fact]
+        public void MessageSentWhileRelayIsDown_StaysQueued_AndGoesOutWhenItAnswers()
+        {
+            int intRelayPort = OutgoingService.FreePort();
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, intRelayPort, true))
+            {
+                oService.Send("Later", "bob@outside.test");
+                Assert.True(oService.Wait(() => oService.PQueue.Any(m => m.P_IsFrozen), 60), "no failed attempt");
+                Assert.Single(oService.PQueue);
+
+                var oForward = OutgoingService.Forward(intRelayPort, oRelay.Port);
+                try
+                {
+                    Assert.True(oService.Wait(() => oRelay.Received.Count == 1 && oService.PQueue.Length == 0, 150), "not sent when the relay answered");
+                    Assert.Equal(new[] { "bob@outside.test" }, oRelay.Received[0].RcptTo);
+                    Assert.Empty(oInternal.Received);
+                }
+                finally
+                {
+                    oForward.Stop();
+                }
+            }
+        }
+    }
+}
