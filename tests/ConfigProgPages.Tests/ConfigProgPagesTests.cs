@@ -1,0 +1,318 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Net;
+using System.Net.Sockets;
+using System.Reflection;
+using System.Windows.Forms;
+using ConfigProg;
+using ConfigProg.PropertyPages;
+using ConfigProg.Utility;
+using RenroLin;
+using TalneFen;
+using TestServers;
+using Xunit;
+
+[assembly: CollectionBehavior(DisableTestParallelization = true)]
+
+namespace ConfigProgPages.Tests
+{
+    /// <summary>
+    /// The pages and dialogs of issue 9 in the main window, on a configuration folder of their own
+    /// (no licence; a test that needs a licence option sets it on its own CLicensePmg object).
+    /// </summary>
+    public class ConfigProgPagesTests : IDisposable
+    {
+        private readonly string mFolder = Path.Combine(Path.GetTempPath(), "cfgpages-" + Guid.NewGuid().ToString("N"));
+        private string IniFile { get { return Path.Combine(mFolder, "PMailGat.ini"); } }
+
+        public ConfigProgPagesTests()
+        {
+            Directory.CreateDirectory(mFolder);
+            File.WriteAllText(IniFile, "[Options]\r\nLocalMachine=mailgate,0,S,127.0.0.1,00000,,,\r\nUI Language=En\r\n");
+        }
+
+        public void Dispose()
+        {
+            try { Directory.Delete(mFolder, true); } catch (IOException) { }
+        }
+
+        private CPmgConfig Read()
+        {
+            bool fOk; string strSource; List<string> listErr;
+            var oCfg = new CPmgConfig(IniFile, Path.GetDirectoryName(typeof(frmConfigMain).Assembly.Location), true, out fOk, out strSource, out listErr);
+            Assert.True(fOk, listErr == null ? "" : string.Join("\n", listErr));
+            return oCfg;
+        }
+
+        private static string Res(string strName)
+        {
+            return new System.Resources.ResourceManager("ConfigProg.Properties.Resources", typeof(frmConfigMain).Assembly).GetString(strName);
+        }
+
+        [Fact]
+        public void Pop3AccountWithTwoRecipientsIsSavedReadBackAndEditedAgain()
+        {
+            using (var ui = new Ui(Read()))
+            {
+                ui.Click("cmdPop3Accounts");
+                ui.Then<frmPropsPop3Account>(f =>
+                {
+                    Ui.Field<TextBox>(f, "txtServer").Text = "pop.example.com";
+                    Ui.Field<TextBox>(f, "txtUsername").Text = "dora";
+                    Ui.Field<uctlPassword>(f, "uctlPassword").txtPassword.Text = "secret";
+                    foreach (string strAddr in new[] { "dora@example.com", "sales@example.com" })
+                    {
+                        ui.Then<frmPropsRecipient>(r =>
+                        {
+                            Ui.Field<TextBox>(r, "txtSmtpAddress").Text = strAddr;
+                            Ui.Click(r, "cmdSave");
+                        });
+                        Ui.Click(Ui.Field<uctlRecipients>(f, "uctlRecipients"), "cmdNew");
+                    }
+                    Ui.Click(f, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdNew");
+                ui.Click("cmdSave");
+            }
+
+            CPmgConfig oCfg = Read();
+            CPop3Account oAccount = Assert.Single(oCfg.PPop3Accounts.PList);
+            Assert.Equal("pop.example.com", oAccount.PPop3Server);
+            Assert.Equal(new[] { "dora@example.com", "sales@example.com" }, oAccount.RelatedRecipients(oCfg.PRecipients).Select(r => r.PSmtpAddress).OrderBy(s => s));
+
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdPop3Accounts");
+                ui.Then<frmPropsPop3Account>(f =>
+                {
+                    Assert.Equal(2, Ui.Field<DataGridView>(Ui.Field<uctlRecipients>(f, "uctlRecipients"), "dgridRecipients").Rows.Count);
+                    Ui.Field<TextBox>(f, "txtComment").Text = "Sales";
+                    Ui.Click(f, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdEdit");
+                ui.Click("cmdSave");
+            }
+            oCfg = Read();
+            Assert.Equal("Sales", oCfg.PPop3Accounts.PList[0].PstrComment);
+            Assert.Equal(2, oCfg.PPop3Accounts.PList[0].RelatedRecipients(oCfg.PRecipients).Count);
+        }
+
+        [Fact]
+        public void RuleMadeInFrmPropsRuleIsSaved()
+        {
+            CPmgConfig oCfg = Read();
+            oCfg.PLicensePmg.P_AllowRules = true;
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdRules");
+                ui.Then<frmPropsRule>(f =>
+                {
+                    Ui.Field<TextBox>(f, "txtName").Text = "Stop invoices";
+                    Ui.Field<TextBox>(f, "txtKeywords").Text = "invoice;payment";
+                    // No function chosen yet: refused with the rule's message.
+                    Ui.Click(f, "cmdSave");
+                    Ui.Field<ComboBox>(f, "cmbFunction").SelectedIndex = 0;
+                    Ui.Field<CheckBox>(f, "chkDontDownload").Checked = true;
+                    Ui.Click(f, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdNew");
+                Assert.Equal(new[] { Res("RULE_FunctionMissing") }, ui.Boxes);
+                ui.Click("cmdSave");
+            }
+            CRule oRule = Assert.Single(Read().PRules.PList);
+            Assert.Equal("Stop invoices", oRule.PstrDisplayname);
+            Assert.Equal("invoice;payment", oRule.PstrKeywords);
+            Assert.Equal(CRule.RuleFunction.Block, oRule.PFunction);
+            Assert.True(oRule.PfDontDownload);
+        }
+
+        [Fact]
+        public void TryConnectionReportsSuccessAgainstTheTestServerAndFailureWhereNothingListens()
+        {
+            int intFreePort;
+            var listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            intFreePort = ((IPEndPoint)listener.LocalEndpoint).Port;
+            listener.Stop();
+
+            CPmgConfig oCfg = Read();
+            using (var server = new SmtpTestServer())
+            using (var ui = new Ui(oCfg))
+            {
+                foreach (int intPort in new[] { server.Port, intFreePort })
+                {
+                    List<string> lstSteps = null;
+                    var frm = new frmTryConnection(ui.Form);
+                    ui.Then<frmTryConnection>(f => Ui.Field<Button>(f, "cmdClose").Enabled, f =>
+                    {
+                        lstSteps = Ui.Field<ListBox>(f, "lstSteps").Items.Cast<string>().ToList();
+                        Ui.Click(f, "cmdClose");
+                    });
+                    frm.MCheckStmpConnection("gateway.test", server.Host, intPort, C_SmtpClient.SSLOption.NoSSL, false, "", "", oCfg.POptions, false, "");
+                    Assert.Equal(intPort == server.Port, frm.PfSuccess);
+                    Assert.Contains(Res(intPort == server.Port ? "TRYCONN_ConnOK" : "TRYCONN_ConnNOK"), lstSteps);
+                }
+            }
+        }
+
+        [Fact]
+        public void OutgoingRelayChangeAndSecondRelayAreSaved()
+        {
+            CPmgConfig oCfg = Read();
+            oCfg.PLicensePmg.P_AllowOutgoing = true;
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdOutgoing");
+                Ui.Field<CheckBox>(ui.Page, "chkTakeCareOf").Checked = true;
+                Ui.Field<TextBox>(ui.Page, "txtSendTo").Text = "relay.example.com";
+                Ui.Field<TextBox>(ui.Page, "txtSendToPort").Text = "587";
+                ui.Then<frmSmtpRelays>(f =>
+                {
+                    Ui.Click(f, "cmdAdd");
+                    Ui.Field<TextBox>(f, "txtDomain").Text = "sales.example.com";
+                    Ui.Field<TextBox>(f, "txtServer").Text = "relay2.example.com";
+                    Ui.Field<TextBox>(f, "txtPort").Text = "25";
+                    Ui.Click(f, "cmdUpdate");
+                    Ui.Click(f, "cmdClose");
+                });
+                Ui.Click(ui.Page, "cmdMoreRelays");
+                ui.Click("cmdSave");
+                Assert.Empty(ui.Boxes);
+            }
+            COutgoing oOutgoing = Read().POutgoing;
+            Assert.Equal("relay2.example.com", Assert.Single(oOutgoing.P_SmtpRelays.PList).P_Server);
+            Assert.Equal("relay.example.com", oOutgoing.P_strSendTo);
+            Assert.Equal(587, oOutgoing.P_intSendToPort);
+        }
+
+        [Fact]
+        public void OutgoingPageStaysOffWithoutLicence()
+        {
+            using (var ui = new Ui(Read()))
+            {
+                ui.Click("cmdOutgoing");
+                Assert.False(Ui.Field<CheckBox>(ui.Page, "chkTakeCareOf").Enabled);
+                Assert.False(Ui.Field<TabControl>(ui.Page, "tabOutgoing").Enabled);
+            }
+        }
+
+        [Fact]
+        public void LicenceKeyPastedOnTheAboutPageIsRefused()
+        {
+            using (var ui = new Ui(Read()))
+            {
+                ui.Click("cmdAbout");
+                string strOptions = null;
+                ui.Then<frmNewLicenseKey>(f =>
+                {
+                    Ui.Field<RadioButton>(f, "radioFromTextbox").Checked = true;
+                    Ui.Field<TextBox>(f, "txtLicKey").Text = "LICSTR=PMG-1234-5678-ABCD";
+                    Ui.Click(f, "cmdFromRead");
+                    strOptions = Ui.Field<Label>(f, "lbLicenseOptions").Text;
+                    Ui.Click(f, "cmdActivate");
+                });
+                Ui.Click(ui.Page, "cmdNewLicenseKey");
+                Assert.Equal(string.Format(Res("LIC_Options"), "none"), strOptions);
+                Assert.StartsWith(Res("GEN_NotActivatedByLicenseKey"), Ui.Field<Label>(ui.Page, "lbLicenseState").Text);
+                Assert.Equal(string.Format(Res("LIC_Options"), "none"), Ui.Field<Label>(ui.Page, "lbOptions").Text);
+                Assert.Equal("", Ui.Field<Label>(ui.Page, "lbLicensee").Text);
+            }
+        }
+    }
+
+    /// <summary>
+    /// The main window shown on the test's thread. The modal dialogs it opens are driven from a
+    /// timer of that thread: each dialog waits for the next action queued for its type, message
+    /// boxes are answered OK and their texts kept.
+    /// </summary>
+    internal sealed class Ui : IDisposable
+    {
+        private sealed class CAction
+        {
+            public Type PType;
+            public Func<Form, bool> PReady;
+            public Action<Form> PAct;
+        }
+
+        public readonly frmConfigMain Form;
+        public readonly List<string> Boxes = new List<string>();
+        private readonly List<CAction> mActions = new List<CAction>();
+        private readonly HashSet<Form> mDone = new HashSet<Form>();
+        private readonly Timer mTimer = new Timer { Interval = 50 };
+
+        public Ui(CPmgConfig oCfg)
+        {
+            mTimer.Tick += Tick;
+            mTimer.Start();
+            Form = new frmConfigMain(oCfg, false) { StartPosition = FormStartPosition.Manual };
+            Form.Show();
+            Pump();
+        }
+
+        public Control Page { get { return Field<SplitContainer>(Form, "splitMain").Panel2.Controls[0]; } }
+
+        public void Then<T>(Action<T> act) where T : Form { Then<T>(f => true, act); }
+
+        public void Then<T>(Func<T, bool> ready, Action<T> act) where T : Form
+        {
+            mActions.Add(new CAction { PType = typeof(T), PReady = f => ready((T)f), PAct = f => act((T)f) });
+        }
+
+        private void Tick(object sender, EventArgs e)
+        {
+            foreach (Form f in Application.OpenForms.Cast<Form>().Where(f => f.Visible && !mDone.Contains(f)).ToList())
+            {
+                if (f.GetType().Name == "MessageBoxForm")
+                {
+                    mDone.Add(f);
+                    Boxes.Add((string)f.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(f));
+                    f.DialogResult = DialogResult.OK;
+                }
+                else if (mActions.Count > 0 && mActions[0].PType == f.GetType() && mActions[0].PReady(f))
+                {
+                    CAction a = mActions[0];
+                    mActions.RemoveAt(0);
+                    mDone.Add(f);
+                    // Run after this tick: the action may open further dialogs.
+                    f.BeginInvoke((MethodInvoker)delegate { a.PAct(f); });
+                }
+            }
+        }
+
+        public static T Field<T>(object o, string strName)
+        {
+            for (Type t = o.GetType(); t != null; t = t.BaseType)
+            {
+                FieldInfo fi = t.GetField(strName, BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public);
+                if (fi != null) return (T)fi.GetValue(o);
+            }
+            throw new ArgumentException(strName);
+        }
+
+        public void Click(string strButton) { Click(Form, strButton); }
+
+        public static void Click(object oOwner, string strButton)
+        {
+            Field<Button>(oOwner, strButton).PerformClick();
+            Pump();
+        }
+
+        public static void Pump()
+        {
+            DateTime datEnd = DateTime.Now.AddMilliseconds(300);
+            while (DateTime.Now < datEnd)
+                Application.DoEvents();
+        }
+
+        public void Dispose()
+        {
+            Form.Close();
+            Pump();
+            Form.Dispose();
+            mTimer.Dispose();
+            Assert.Empty(mActions);
+        }
+    }
+}
