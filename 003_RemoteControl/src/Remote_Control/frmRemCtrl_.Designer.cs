@@ -361,6 +361,8 @@ namespace Remote_Control
             // imageList
             // 
             this.imageList.ImageStream = ((System.Windows.Forms.ImageListStreamer)(resources.GetObject("imageList.ImageStream")));
+            // No ImageListStreamer can be written under Mono: the eight images are blank placeholders.
+            for (int i = this.imageList.Images.Count; i < 8; i++) this.imageList.Images.Add(new System.Drawing.Bitmap(16, 16));
             this.imageList.TransparentColor = System.Drawing.Color.Transparent;
             this.imageList.Images.SetKeyName(0, "PmgRemCtl16x16.ico");
             this.imageList.Images.SetKeyName(1, "PmgRemCtlOff16x16.ico");

@@ -274,7 +274,10 @@ namespace Remote_Control
         {
             // The shortcut lives in the current user's Startup folder, whose entries Windows
             // starts at logon.
-            return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Startup), SHORTCUTNAME + ".lnk");
+            string strStartup = Environment.GetFolderPath(Environment.SpecialFolder.Startup);
+            // Mono has no Startup folder: CShellLink.MakeShortCut then writes ~/.config/autostart/<name>.desktop
+            if (string.IsNullOrEmpty(strStartup)) return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".config", "autostart", SHORTCUTNAME + ".desktop");
+            return Path.Combine(strStartup, SHORTCUTNAME + ".lnk");
         }
 
         private void chkStartWithSession_CheckedChanged(object sender, EventArgs e)
@@ -1265,10 +1268,10 @@ namespace Remote_Control
             }
             else
             {
-                // In .NET Framework NotifyIcon.Text throws ArgumentException at 64 characters or
-                // more, so the window title plus line break plus status has to stay below that.
                 strTooltip = this.Text + Environment.NewLine + strAddText;
             }
+            // NotifyIcon.Text throws ArgumentException at 64 characters or more.
+            if (strTooltip.Length > 63) strTooltip = strTooltip.Substring(0, 63);
             SetControlText(notifyIcon, strTooltip);
         }
 
@@ -1292,8 +1295,8 @@ namespace Remote_Control
                             Icon iconNew = IconFromImageList(imageList, ILIST_ICON16x16);
                             // Icon.FromHandle does not take ownership of the GetHicon handle, so
                             // the old tray icon's handle is freed with DestroyIcon once the new
-                            // icon has been built.
-                            if (notifyIcon.Icon != null)
+                            // icon has been built (Windows only: Mono's icons own no handle).
+                            if (notifyIcon.Icon != null && Environment.OSVersion.Platform == PlatformID.Win32NT)
                             {
                                 DestroyIcon(notifyIcon.Icon.Handle);
                             }
@@ -1316,7 +1319,7 @@ namespace Remote_Control
                         SetControlText(notifyIcon, strStatusText);
                         // Remove earlier Object
                         Icon iconNew = IconFromImageList(imageList, ILIST_ICON16x16OFF);
-                        if (notifyIcon.Icon != null)
+                        if (notifyIcon.Icon != null && Environment.OSVersion.Platform == PlatformID.Win32NT)
                         {
                             DestroyIcon(notifyIcon.Icon.Handle);
                         }
