@@ -5,6 +5,7 @@ using System.Globalization;
 using GenUtilC;
 using ConfigProg.PropertyPages;
 using TalneFen;
+using CLannetraConfig = OutQ.CPmgConfig;
 
 namespace OutQ
 {
