@@ -28,11 +28,11 @@ namespace Outgoing.Tests
         public OutgoingService(int intInternalPort, int intRelayPort, bool fDequeue)
         {
             Directory.CreateDirectory(mstrFolder);
-            PListenPort = FreePort();
+            int intListenPort = FreePort();
             File.WriteAllText(Path.Combine(mstrFolder, "PMailGat.ini"),
                 "[Internal mail server]\r\nSend incoming to=127.0.0.1\r\nPort=" + intInternalPort + "\r\n" +
                 "[Options]\r\nOutgoing message log=1111\r\n" +
-                "[Outgoing mail]\r\nTake care of outgoing mail=1\r\nListen on IP address=127.0.0.1\r\nListen for outgoing mail on port=" + PListenPort + "\r\n" +
+                "[Outgoing mail]\r\nTake care of outgoing mail=1\r\nListen on IP address=127.0.0.1\r\nListen for outgoing mail on port=" + intListenPort + "\r\n" +
                 "ISP Mailserver IP Name=127.0.0.1\r\nISP Mailserver SocketNumber=" + intRelayPort + "\r\nFreeze in case of temporary error (min)=1\r\n");
             File.WriteAllText(Path.Combine(mstrFolder, "PmgPop3Accounts.csv"), string.Empty);
             File.WriteAllText(Path.Combine(mstrFolder, "PmgRecipients.csv"), SENDER + "\t\t" + SENDER + "\r\n");
@@ -55,7 +55,7 @@ namespace Outgoing.Tests
         }
 
         public CPmgConfig PConfig { get; private set; }
-        public int PListenPort { get; private set; }
+        public int PListenPort { get { return PConfig.POutgoing.P_intListenOnPort; } }
         public string PLogFolder { get { return Path.Combine(mstrFolder, "Log"); } }
 
         public COblavikSmtpMsg[] PQueue { get { return PConfig.PServiceData.POutgoingTemp.PQueuedSmtpMsgs.MMakeArrayFromList(); } }
@@ -86,6 +86,16 @@ namespace Outgoing.Tests
                 Thread.Sleep(500);
             }
             return true;
+        }
+
+        /// <summary>
+        /// What CServiceHost.ReadParms does with the outgoing side after a reload (the reload itself
+        /// reads the licence from the registry again, where none can be).
+        /// </summary>
+        public void ApplyRefreshedOutgoing()
+        {
+            Call("QOutgoingCheckForPortChange");
+            ((COutQ)Get("mOutQ")).MUpdateParms();
         }
 
         public static int FreePort()

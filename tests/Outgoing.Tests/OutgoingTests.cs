@@ -1,6 +1,7 @@
 using System;
 using System.IO;
 using System.Linq;
+using System.Net.Sockets;
 using TalneFen;
 using TestServers;
 using Xunit;
@@ -112,6 +113,58 @@ namespace Outgoing.Tests
                     oForward.Stop();
                 }
             }
+        }
+
+        [Fact]
+        public void ListenPortChanged_ListenerRestartsOnTheNewPort()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, OutgoingService.FreePort(), false))
+            {
+                int intOldPort = oService.PListenPort;
+                oService.PConfig.POutgoing.P_intListenOnPort = OutgoingService.FreePort();
+                oService.ApplyRefreshedOutgoing();
+
+                oService.Send("On the new port", "bob@outside.test");
+                Assert.Single(oService.PQueue);
+                Assert.Throws<SocketException>(() => new TcpClient("127.0.0.1", intOldPort));
+            }
+        }
+
+        [Fact]
+        public void MessagesWaitingTooLong_ReturnedOrWarnedAbout()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, OutgoingService.FreePort(), false))
+            {
+                COutgoing oOutgoing = oService.PConfig.POutgoing;
+                oOutgoing.P_intReturnNotSentAfter = 48;
+                oOutgoing.P_intNotifyNotSentNormal = 2;
+                COblavikSmtpMsg oOld = Queued(oOutgoing, "PmgOLDTEST1.tmp", "Old news", DateTime.Now.AddDays(-3));
+                COblavikSmtpMsg oLate = Queued(oOutgoing, "PmgLATETST1.tmp", "Running late", DateTime.Now.AddHours(-3));
+                oService.PConfig.PServiceData.POutgoingTemp.PQueuedSmtpMsgs.MAdd(oOld);
+                oService.PConfig.PServiceData.POutgoingTemp.PQueuedSmtpMsgs.MAdd(oLate);
+
+                Assert.True(oService.Wait(() => oInternal.Received.Count == 2 && oService.PQueue.Length == 1, 60), "not returned or not warned");
+                Assert.Same(oLate, oService.PQueue.Single());
+                Assert.True(oLate.P_DateLastNotify > DateTime.Now.AddMinutes(-1));
+                Assert.All(oInternal.Received, m => Assert.Equal(new[] { OutgoingService.SENDER }, m.RcptTo));
+                Assert.Contains(oInternal.Received, m => m.Data.Contains("Old news") && m.Data.Contains("Hello from long ago."));
+                Assert.Contains(oInternal.Received, m => m.Data.Contains("Running late") && !m.Data.Contains("Hello from long ago."));
+                // A warning is not repeated on the next passes.
+                oService.Wait(() => false, 3);
+                Assert.Equal(2, oInternal.Received.Count);
+            }
+        }
+
+        private static COblavikSmtpMsg Queued(COutgoing oOutgoing, string strFileKey, string strSubject, DateTime datQueued)
+        {
+            var oMsg = new COblavikSmtpMsg(oOutgoing) { P_FileKey = strFileKey, P_MailFrom = "<" + OutgoingService.SENDER + ">", P_MessageSubject = strSubject };
+            File.WriteAllText(oMsg.P_FileName, "From: " + OutgoingService.SENDER + "\r\nTo: bob@outside.test\r\nSubject: " + strSubject + "\r\n\r\nHello from long ago.\r\n");
+            oMsg.P_Size = new FileInfo(oMsg.P_FileName).Length;
+            oMsg.P_DateQueued = oMsg.P_DateLastNotify = datQueued;
+            oMsg.M_RcptToAdd("<bob@outside.test>");
+            return oMsg;
         }
     }
 }
