@@ -68,6 +68,8 @@ namespace Outgoing.Tests
                 oClient.Send(oMsg);
         }
 
+        public CServiceHost PHost { get { return moHost; } }
+
         /// <summary>One pass of the queue maintenance, as the service's timer starts it on each tick.</summary>
         public void QueueMaintenance()
         {

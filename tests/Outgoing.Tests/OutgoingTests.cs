@@ -116,6 +116,29 @@ namespace Outgoing.Tests
         }
 
         [Fact]
+        public void BounceComposedByTheDownload_QueuedAndSentToRelay()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, oRelay.Port, true))
+            {
+                // As CPop3Download composes a bounce for an unknown address and hands it on.
+                var oPop3 = new RenroLin.C_Pop3AccountRebex();
+                int iMsg = oPop3.M_MsgAdd("<>", "<stranger@outside.test>");
+                oPop3.M_MsgSetTo(iMsg, "stranger@outside.test");
+                oPop3.M_MsgSetSubject(iMsg, "Undeliverable: Hello");
+                oPop3.M_MsgSetBody(iMsg, "Nobody of that name works here.");
+                oService.PHost.M_PutMsgIntoQoutQ("Bounce", oPop3, iMsg);
+
+                Assert.True(oService.Wait(() => oRelay.Received.Count == 1 && oService.PQueue.Length == 0, 60), "not sent or still queued");
+                Assert.Equal(string.Empty, oRelay.Received[0].MailFrom);
+                Assert.Equal(new[] { "stranger@outside.test" }, oRelay.Received[0].RcptTo);
+                Assert.Contains("Nobody of that name works here.", oRelay.Received[0].Data);
+                Assert.Empty(oInternal.Received);
+            }
+        }
+
+        [Fact]
         public void ListenPortChanged_ListenerRestartsOnTheNewPort()
         {
             using (var oInternal = new SmtpTestServer())
