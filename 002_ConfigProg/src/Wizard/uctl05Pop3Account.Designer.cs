@@ -80,7 +80,7 @@ namespace ConfigProg.Wizard
             this.uctlSslOption.Name = "uctlSslOption";
             this.uctlSslOption.PCurrentPort = 0;
             this.uctlSslOption.PfNotSelected = false;
-            this.uctlSslOption.PProtocol = TalneFen.CConfig.EnumProtocol.Smtp;
+            this.uctlSslOption.PProtocol = TalneFen.CConfig.EnumProtocol.Pop3;
             this.uctlSslOption.PSelectedOption = RenroLin.C_SmtpClient.SSLOption.None;
             // 
             // uctlPop3Password
