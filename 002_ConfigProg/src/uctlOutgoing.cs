@@ -80,7 +80,7 @@ namespace ConfigProg
             txtListenOn = new TextBox { Name = "txtListenOn", Location = new Point(144, 10), Size = new Size(200, 20) };
             lbListenPort = new Label { Text = "Port", Location = new Point(354, 13), Size = new Size(40, 20) };
             txtListenPort = new TextBox { Name = "txtListenPort", Location = new Point(398, 10), Size = new Size(60, 20) };
-            lbCheckListen = new Label { Location = new Point(144, 33), Size = new Size(440, 18), ForeColor = Color.DimGray };
+            lbCheckListen = new Label { Location = new Point(8, 35), Size = new Size(590, 18), ForeColor = Color.DimGray };
             lbSendTo = new Label { Text = "SMTP relay server", Location = new Point(8, 61), Size = new Size(130, 20) };
             txtSendTo = new TextBox { Name = "txtSendTo", Location = new Point(144, 58), Size = new Size(200, 20) };
             lbSendToPort = new Label { Text = "Port", Location = new Point(354, 61), Size = new Size(40, 20) };
@@ -139,8 +139,6 @@ namespace ConfigProg
             chkTakeCareOf.Checked = moOutgoing.P_TakeCareOf;
             txtListenOn.Text = moOutgoing.P_strListenOn;
             txtListenPort.Text = moOutgoing.P_intListenOnPort.ToString();
-            lbCheckListen.Text = string.Format("{0} ({1}:{2})", Resources.OUTGOING_CheckListenInstructions,
-                string.IsNullOrEmpty(moOutgoing.P_strListenOn) ? Resources.OUTGOING_AnyAvailableIpAddr : moOutgoing.P_strListenOn, moOutgoing.P_intListenOnPort);
             txtSendTo.Text = moOutgoing.P_SendDirect ? string.Empty : moOutgoing.P_strSendTo;
             txtSendToPort.Text = moOutgoing.P_intSendToPort.ToString();
             uctlSSL.PProtocol = CConfig.EnumProtocol.SMTP;

@@ -74,21 +74,21 @@ namespace ConfigProg.PropertyPages
             txtUsername = new TextBox { Name = "txtUsername", Location = new Point(128, 40), Size = new Size(250, 20) };
             lbPassword = new Label { Location = new Point(12, 71), Size = new Size(110, 20) };
             uctlPassword = new uctlPassword { Name = "uctlPassword", Location = new Point(128, 68), Size = new Size(250, 24) };
-            uctlSSL = new uctlSSL { Name = "uctlSSL", Location = new Point(392, 40), Size = new Size(260, 72) };
-            lbSslNotAllowed = new Label { Location = new Point(392, 114), Size = new Size(260, 18), BackColor = frmConfigMain.COLOR_Alert, Visible = false };
+            uctlSSL = new uctlSSL { Name = "uctlSSL", Location = new Point(403, 40), Size = new Size(260, 72) };
+            lbSslNotAllowed = new Label { Location = new Point(403, 114), Size = new Size(260, 18), BackColor = frmConfigMain.COLOR_Alert, Visible = false };
             lbComment = new Label { Text = "Comment", Location = new Point(12, 99), Size = new Size(110, 20) };
             txtComment = new TextBox { Name = "txtComment", Location = new Point(128, 96), Size = new Size(250, 20) };
             lbRoutingHeader = new Label { Text = "Routing header", Location = new Point(12, 127), Size = new Size(110, 20) };
             txtRoutingHeader = new TextBox { Name = "txtRoutingHeader", Location = new Point(128, 124), Size = new Size(250, 20) };
             chkDisable = new CheckBox { Name = "chkDisable", Text = "Disabled (do not download)", Location = new Point(128, 150), Size = new Size(250, 22) };
-            groupRecipients = new GroupBox { Text = "Recipients", Location = new Point(12, 178), Size = new Size(640, 300) };
+            groupRecipients = new GroupBox { Text = "Recipients", Location = new Point(12, 178), Size = new Size(740, 520) };
             uctlRecipients.Name = "uctlRecipients";
-            uctlRecipients.Location = new Point(8, 18);
-            uctlRecipients.Size = new Size(624, 274);
+            // The page keeps its own layout (it grows with the font under Mono): the group fits it.
+            uctlRecipients.Dock = DockStyle.Fill;
             groupRecipients.Controls.Add(uctlRecipients);
-            cmdTryMessageRouting = new Button { Name = "cmdTryMessageRouting", Location = new Point(12, 490), Size = new Size(160, 28) };
-            cmdSave = new Button { Name = "cmdSave", Location = new Point(466, 490), Size = new Size(90, 28) };
-            cmdCancel = new Button { Name = "cmdCancel", Location = new Point(562, 490), Size = new Size(90, 28), DialogResult = DialogResult.Cancel };
+            cmdTryMessageRouting = new Button { Name = "cmdTryMessageRouting", Location = new Point(12, 708), Size = new Size(160, 28) };
+            cmdSave = new Button { Name = "cmdSave", Location = new Point(566, 708), Size = new Size(90, 28) };
+            cmdCancel = new Button { Name = "cmdCancel", Location = new Point(662, 708), Size = new Size(90, 28), DialogResult = DialogResult.Cancel };
 
             foreach (Control c in new Control[] { txtServer, txtPort, txtUsername, txtComment, txtRoutingHeader })
                 c.TextChanged += SetDirty;
@@ -105,7 +105,7 @@ namespace ConfigProg.PropertyPages
 
             AutoScaleMode = AutoScaleMode.Font;
             BackColor = Color.White;
-            ClientSize = new Size(664, 530);
+            ClientSize = new Size(764, 748);
             Controls.AddRange(new Control[] { lbServer, txtServer, lbPort, txtPort, lbUsername, txtUsername, lbPassword, uctlPassword,
                 uctlSSL, lbSslNotAllowed, lbComment, txtComment, lbRoutingHeader, txtRoutingHeader, chkDisable, groupRecipients,
                 cmdTryMessageRouting, cmdSave, cmdCancel });

@@ -22,7 +22,7 @@ namespace ConfigProg.PropertyPages
         private CPmgConfig moPmgConfig;
         private CRule moRule;
 
-        private Label lbName, lbFunction, lbPop3Account, lbWhere, lbKeywords, lbBouncePrefix;
+        private Label lbName, lbFunction, lbPop3Account, lbWhere, lbKeywords, lbBouncePrefix, lbDest1, lbDest2;
         private TextBox txtName, txtKeywords, txtBouncePrefix, txtBounceMsg;
         private CheckBox chkEnabled, chkDontDownload, chkSetErrorFlag, chkForwardToRecips, chkSendBounce;
         private ComboBox cmbFunction, cmbPop3Account, cmbWhere, cmbWhatRecips, cmbDest1, cmbWhatDest1, cmbDest2, cmbWhatDest2;
@@ -75,16 +75,18 @@ namespace ConfigProg.PropertyPages
             chkSetErrorFlag = new CheckBox { Name = "chkSetErrorFlag", Text = "Set the error flag", Location = new Point(10, 44), Size = new Size(300, 22) };
             chkForwardToRecips = new CheckBox { Name = "chkForwardToRecips", Text = "Forward to its recipients", Location = new Point(10, 68), Size = new Size(300, 22) };
             cmbWhatRecips = new ComboBox { Name = "cmbWhatRecips", Location = new Point(320, 68), Size = new Size(218, 21), DropDownStyle = ComboBoxStyle.DropDownList };
-            cmbDest1 = new ComboBox { Name = "cmbDest1", Location = new Point(10, 94), Size = new Size(300, 21), DropDownStyle = ComboBoxStyle.DropDownList };
+            lbDest1 = new Label { Text = "Forward to", Location = new Point(10, 97), Size = new Size(80, 20) };
+            cmbDest1 = new ComboBox { Name = "cmbDest1", Location = new Point(94, 94), Size = new Size(216, 21), DropDownStyle = ComboBoxStyle.DropDownList };
             cmbWhatDest1 = new ComboBox { Name = "cmbWhatDest1", Location = new Point(320, 94), Size = new Size(218, 21), DropDownStyle = ComboBoxStyle.DropDownList };
-            cmbDest2 = new ComboBox { Name = "cmbDest2", Location = new Point(10, 120), Size = new Size(300, 21), DropDownStyle = ComboBoxStyle.DropDownList };
+            lbDest2 = new Label { Text = "and to", Location = new Point(10, 123), Size = new Size(80, 20) };
+            cmbDest2 = new ComboBox { Name = "cmbDest2", Location = new Point(94, 120), Size = new Size(216, 21), DropDownStyle = ComboBoxStyle.DropDownList };
             cmbWhatDest2 = new ComboBox { Name = "cmbWhatDest2", Location = new Point(320, 120), Size = new Size(218, 21), DropDownStyle = ComboBoxStyle.DropDownList };
             chkSendBounce = new CheckBox { Name = "chkSendBounce", Text = "Send a bounce message to the sender", Location = new Point(10, 148), Size = new Size(300, 22) };
             lbBouncePrefix = new Label { Text = "Subject prefix", Location = new Point(320, 151), Size = new Size(80, 20) };
             txtBouncePrefix = new TextBox { Name = "txtBouncePrefix", Location = new Point(404, 148), Size = new Size(134, 20) };
             txtBounceMsg = new TextBox { Name = "txtBounceMsg", Location = new Point(10, 174), Size = new Size(528, 66), Multiline = true, ScrollBars = ScrollBars.Vertical };
-            groupActions.Controls.AddRange(new Control[] { chkDontDownload, chkSetErrorFlag, chkForwardToRecips, cmbWhatRecips, cmbDest1, cmbWhatDest1,
-                cmbDest2, cmbWhatDest2, chkSendBounce, lbBouncePrefix, txtBouncePrefix, txtBounceMsg });
+            groupActions.Controls.AddRange(new Control[] { chkDontDownload, chkSetErrorFlag, chkForwardToRecips, cmbWhatRecips, lbDest1, cmbDest1, cmbWhatDest1,
+                lbDest2, cmbDest2, cmbWhatDest2, chkSendBounce, lbBouncePrefix, txtBouncePrefix, txtBounceMsg });
 
             cmdSave = new Button { Name = "cmdSave", Location = new Point(374, 420), Size = new Size(90, 28) };
             cmdCancel = new Button { Name = "cmdCancel", Location = new Point(470, 420), Size = new Size(90, 28), DialogResult = DialogResult.Cancel };

@@ -84,7 +84,7 @@ namespace ConfigProg.Utility
                 oSmtpClient.EDataReceived += delegate(string strData) { Step("< " + strData); };
                 CRebexSync oSync = new CRebexSync(oSmtpClient);
 
-                Step(string.Format("{0} {1} {2}:{3} ({4})", Resources.TRYCONN_Connecting, Resources.TRYCONN_Smtp, strServer, intPort, CConfig.SslOptionDisplay(enumSsl)));
+                Step(string.Format("{0} {1} {2}:{3} {4}", Resources.TRYCONN_Connecting, Resources.TRYCONN_Smtp, strServer, intPort, CConfig.SslOptionDisplay(enumSsl)));
                 if (oSmtpClient.PSslAllowAllSuites) Step(Resources.TRYCONN_Warning + " " + Resources.TRYCONN_SslAllCipherSuitesEnabled);
                 if (oSmtpClient.PSslAllowAllVersions) Step(Resources.TRYCONN_Warning + " " + Resources.TRYCONN_SslAllVersionsEnabled);
 
@@ -121,7 +121,7 @@ namespace ConfigProg.Utility
                 oPop3.EPop3DataSent += delegate(string strData) { Step("> " + strData); };
                 oPop3.EPop3DataReceived += delegate(string strData) { Step("< " + strData); };
                 oPop3.EPop3ConnectDone += delegate(bool fConnected, string strMsg) { PfSuccess = fConnected; strErrMsg = strMsg; evDone.Set(); };
-                Step(string.Format("{0} POP3 {1}:{2} ({3})", Resources.TRYCONN_Connecting, strServer, intPort, CConfig.SslOptionDisplay(enumSsl)));
+                Step(string.Format("{0} POP3 {1}:{2} {3}", Resources.TRYCONN_Connecting, strServer, intPort, CConfig.SslOptionDisplay(enumSsl)));
                 if (!oPop3.M_Pop3Connect(strServer, intPort, 0, strUser, strPwd, enumSsl, ref strErrMsg) || !evDone.WaitOne(TIMEOUT_secs * 1000) || !PfSuccess)
                 {
                     Step(Resources.TRYCONN_ConnNOK);
