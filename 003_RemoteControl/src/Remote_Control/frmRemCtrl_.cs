@@ -158,6 +158,8 @@ namespace Remote_Control
                 toolcmdSearch.ImageIndex = 5;
                 toolcmdSearchPrev.ImageIndex = 6;
                 toolcmdSearchNext.ImageIndex = 7;
+                // Mono lays a ToolStripTextBox out at the width its empty text box asks for: none.
+                toolstriptxtSearch.Control.MinimumSize = new Size(160, 0);
 
                 // The arrays must list the designer pages in task order, because message task
                 // indexes 0 to 11 select pages through them.
@@ -1295,7 +1297,7 @@ namespace Remote_Control
                             Icon iconNew = IconFromImageList(imageList, ILIST_ICON16x16);
                             // Icon.FromHandle does not take ownership of the GetHicon handle, so
                             // the old tray icon's handle is freed with DestroyIcon once the new
-                            // icon has been built (Windows only: Mono's icons own no handle).
+                            // icon has been built (Windows only: Mono has no user32 DestroyIcon).
                             if (notifyIcon.Icon != null && Environment.OSVersion.Platform == PlatformID.Win32NT)
                             {
                                 DestroyIcon(notifyIcon.Icon.Handle);
