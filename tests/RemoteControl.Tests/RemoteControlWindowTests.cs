@@ -40,7 +40,7 @@ namespace RemoteControl.Tests
 
         private static frmRemCtrl ShowWindow(string host, int port, bool fConnect = false, bool fExit = false)
         {
-            var parms = new CRemCtlParms(host, fConnect, fExit) { PPort = port };
+            var parms = new CRemCtlParms(host, fConnect, fExit) { PPort = port, PInTaskbar = true };
             var form = new frmRemCtrl(parms);
             form.Show();
             return form;
@@ -115,14 +115,17 @@ namespace RemoteControl.Tests
             {
                 Assert.True(WaitFor(() => server.GetConnectedClients().Length == 1), "the window did not connect");
                 server.MSendTextToAll(PmgServiceMessage.MsgType.InboundLog, 2, PmgServiceMessage.MessageStyle.Warning, "account carol: 3 messages", false);
-                server.MSendCountDownToAll(PmgServiceMessage.ConnState.Idle, "Next: 04:59");
+                const string countdown = "Next: 04:59  Listening for outgoing messages / queue: 0 messages";
+                server.MSendCountDownToAll(PmgServiceMessage.ConnState.Idle, countdown);
 
                 TabControl tabLog = Field<TabControl>(form, "tabLog");
                 FastColoredTextBox fctbIn3 = Field<FastColoredTextBox>(form, "fctbIn3");
                 Assert.True(WaitFor(() => tabLog.TabPages.Contains(Field<TabPage>(form, "tabpageInbound3")) && Text(fctbIn3).Contains("account carol: 3 messages")),
                             "the line of task index 2 did not reach the third inbound page");
                 Assert.DoesNotContain("account carol", Text(Field<FastColoredTextBox>(form, "fctbIn1")));
-                Assert.True(WaitFor(() => Field<ToolStripStatusLabel>(form, "statusstripCountDown").Text == "Next: 04:59"));
+                Assert.True(WaitFor(() => Field<ToolStripStatusLabel>(form, "statusstripCountDown").Text == countdown));
+                // the tray tooltip takes 63 characters at most
+                Assert.Equal((form.Text + Environment.NewLine + countdown).Substring(0, 63), Field<NotifyIcon>(form, "notifyIcon").Text);
                 Assert.Contains(string.Format(Resource("CONNECT_Established"), "127.0.0.1"), Text(Field<FastColoredTextBox>(form, "fctbSession")));
             }
             finally
