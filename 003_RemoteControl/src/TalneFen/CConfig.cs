@@ -695,17 +695,17 @@ namespace TalneFen
             IniReader ini = new IniReader(ConfigIniFile);
             // Entry layout: machine name, licence count, service tag, IP list split by ';', flag
             // string, key fingerprint, expiry date, licensee. The defaults below apply when the
-            // entry is missing. An entry holding only a name keeps every Allow flag true.
+            // entry is missing. An entry holding only a name keeps every Allow flag off.
             string strInfo = ini.ReadString("Options", INIPARM_LOCALMACHINE, string.Empty);
             fAlreadyAsService = false;
             datExpiration = null;
             strLicensee = string.Empty;
             intNbLicences = 0;
-            fAllowOutgoing = true;
-            fAllowRules = true;
-            fAllowSSL = true;
-            fAllowAV = true;
-            fAllowMultitask = true;
+            fAllowOutgoing = false;
+            fAllowRules = false;
+            fAllowSSL = false;
+            fAllowAV = false;
+            fAllowMultitask = false;
             strLicKeyFingerprint = string.Empty;
             arrIpAddresses = null;
             if (string.IsNullOrEmpty(strInfo))

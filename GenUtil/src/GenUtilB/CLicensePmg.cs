@@ -41,7 +41,7 @@ namespace GenUtilB
 
         public bool P_LicenseOK { get; private set; }
         public bool PInitResult { get; private set; }
-        public string P_strErrMsg { get; private set; } = string.Empty;
+        public string P_strErrMsg { get; private set; } = "No licence key has been loaded.";
         public EnumLicErrCode P_enumErrCode { get; private set; } = EnumLicErrCode.ECOdeNoKey;
         public EnumLicCompany P_enumCompany { get; set; } = EnumLicCompany.BELBEDOR;
         public string P_strSection { get; set; } = PRODUCT;
