@@ -100,7 +100,7 @@ namespace TalneFen
         const string INIPARM_EnableChunking = "Enable chunking";
         const string INIPARM_Archive = "Archive";
         const string TAG_ArchiveToSmtpRelay = "X";
-        const string INIPARM_AddDisclaimer = "Add Disclaimer"; // NOT USED: Is not used. Disclaimer setting per recipient.
+        const string INIPARM_AddDisclaimer = "Add Disclaimer";
         const string INIPARM_AllowIdentifiedOnly = "Allow only known SMTP sender address";
         const string INIPARM_Warn4NotIdentified = "Send warning for unknown SMTP sender address";
         const string INIPARM_SmtpCliDSNDefault = "Default DSN Options";
@@ -879,8 +879,8 @@ namespace TalneFen
         }
 
         /// <summary>
-        /// Writes back only a subset of the settings; everything else read in m_FromFile keeps its
-        /// file value. Returns false if any single write fails, but all writes are still attempted.
+        /// Writes back the settings the config program changes; everything else read in m_FromFile
+        /// keeps its file value. Returns false if any single write fails, but all writes are still attempted.
         /// </summary>
         public bool M_ToFile()
         {
@@ -900,6 +900,21 @@ namespace TalneFen
 
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_AllowIdentifiedOnly, P_AllowIdentifiedOnly);
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Warn4NotIdentified, P_Warn4NotIdentified);
+
+            // The relay is written where m_FromFile reads it (old layout: [Options]).
+            string strRelaySection = ParmsInNewSection(oIniR) ? SECTION_Outgoing : "Options";
+            fOk &= oIniR.Write(strRelaySection, INIPARM_ISP_IPNAME, P_strSendTo);
+            fOk &= oIniR.Write(strRelaySection, INIPARM_ISP_SOCKET, P_intSendToPort);
+            fOk &= oIniR.Write(strRelaySection, INIPARM_UNIQUE_ADDRESS_TAG, P_strUniqueAddressTag);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_ISP_SSL, (int)P_enuUseSSL);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Helo, P_strHelo);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_DoLogin, P_fAuthLogin);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Username, P_strUsername);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Password, CConfig.Schluessel(P_strPassword, true));
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_DoIndividualLogin, P_fDoIndividualLogin);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_RewriteRealNames, P_fRewriteRealNames);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Archive, P_strArchiveToSmtpRelay ?? string.Empty);
+            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_AddDisclaimer, P_fAddDisclaimer);
             fOk &= P_SmtpRelays == null || P_SmtpRelays.MToFile(ref mstrSaveErrMsg);
 
             return fOk;
@@ -1027,6 +1042,9 @@ namespace TalneFen
             P_fDoIndividualLogin = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_DoIndividualLogin, false);
 
             P_fRewriteRealNames = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_RewriteRealNames, false);
+            P_fAddDisclaimer = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_AddDisclaimer, false);
+            P_AllowIdentifiedOnly = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_AllowIdentifiedOnly, false);
+            P_Warn4NotIdentified = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_Warn4NotIdentified, false);
 
             string strRecipients = oIniR.ReadString(SECTION_Outgoing, INIPARM_Archive, string.Empty);
             // Only the first comma-separated token becomes the archive recipient; any further
