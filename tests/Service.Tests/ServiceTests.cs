@@ -53,7 +53,7 @@ namespace Service.Tests
         /// <summary>
         /// Writes PMailGat.ini (internal mail server on 127.0.0.1:intSmtpPort), the POP3 accounts
         /// (server port, user; password "pw") and the recipients (address, account key, optionally
-        /// "Y" to leave their messages on the server).
+        /// "Y" to leave their messages on the server, and "Y" to receive the session log).
         /// </summary>
         private void WriteConfig(int intSmtpPort, IEnumerable<Pop3TestServer> pop3Servers, int intDaysBeforeDelete, params string[][] recipients)
         {
@@ -63,7 +63,7 @@ namespace Service.Tests
             File.WriteAllLines(Path.Combine(mstrConfigFolder, "PmgPop3Accounts.csv"),
                 pop3Servers.Select(s => string.Join("\t", "127.0.0.1", s.Port.ToString(), s.User, "pw", "0", "", "N", "N", "Y", "N", "0", intDaysBeforeDelete.ToString())));
             File.WriteAllLines(Path.Combine(mstrConfigFolder, "PmgRecipients.csv"),
-                recipients.Select(r => string.Join("\t", r[0], r[1], r[0], r.Length > 2 ? r[2] : "N")));
+                recipients.Select(r => string.Join("\t", r[0], r[1], r[0], r.Length > 2 ? r[2] : "N", "N", r.Length > 3 ? r[3] : "N")));
         }
 
         private static string Message(string strMessageID, string strTo, string strSubject)
@@ -200,6 +200,45 @@ namespace Service.Tests
             Assert.Equal(2, SessionsInConnectLog());
             Assert.Single(smtp.Received);
             Assert.Single(pop3.Mailbox);
+        }
+
+        [Fact]
+        public void MessageInTwoAccountsIsDeliveredOnceToTheSameRecipient()
+        {
+            var smtp = Server(new SmtpTestServer());
+            var pop3a = Server(new Pop3TestServer("sales", "pw"));
+            var pop3b = Server(new Pop3TestServer("info", "pw"));
+            pop3a.AddMessage(Message("same@outside.example", "alice@corp.example", "to both accounts"));
+            pop3b.AddMessage(Message("same@outside.example", "alice@corp.example", "to both accounts"));
+            WriteConfig(smtp.Port, new[] { pop3a, pop3b }, 0,
+                new[] { "alice@corp.example", "sales@127.0.0.1" },
+                new[] { "alice@corp.example", "info@127.0.0.1" });
+
+            RunConsole(
+                When(() => true, "1"),
+                When(() => pop3a.Mailbox.Count == 0 && pop3b.Mailbox.Count == 0 && SessionsInConnectLog() == 1, "Q"));
+
+            Assert.Single(smtp.Received);
+            Assert.Empty(pop3b.Mailbox);
+        }
+
+        [Fact]
+        public void SessionLogGoesToTheRecipientsSetForIt()
+        {
+            var smtp = Server(new SmtpTestServer());
+            var pop3 = Server(new Pop3TestServer("sales", "pw"));
+            pop3.AddMessage(Message("m1@outside.example", "alice@corp.example", "first"));
+            WriteConfig(smtp.Port, new[] { pop3 }, 0,
+                new[] { "alice@corp.example", "sales@127.0.0.1" },
+                new[] { "admin@corp.example", "sales@127.0.0.1", "N", "Y" });
+
+            RunConsole(
+                When(() => true, "1"),
+                When(() => smtp.Received.Any(m => m.RcptTo.Contains("admin@corp.example")), "Q"));
+
+            ReceivedMessage log = smtp.Received.Single(m => m.RcptTo.Contains("admin@corp.example"));
+            Assert.Contains(Resource("SESS_Log"), log.Data);
+            Assert.Contains("Subject: first", log.Data);
         }
 
         [Fact]
