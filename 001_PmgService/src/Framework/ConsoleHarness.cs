@@ -36,7 +36,8 @@ namespace Pmg.Service.Framework
 
         private static bool HandleConsoleInput(IWindowsService service, string line, bool fCanPauseAndContinue, ref List<string> listChoices)
         {
-            bool running = true;
+            // The end of the input (null) ends the harness as Q does.
+            bool running = line != null;
             if (line != null)
             {
                 // Upper-casing lets lower-case keys work too.
