@@ -119,13 +119,56 @@ namespace ConfigProgPages.Tests
                 });
                 Ui.Click(ui.Page, "cmdNew");
                 Assert.Equal(new[] { Res("RULE_FunctionMissing") }, ui.Boxes);
+                ui.Then<frmPropsRule>(f =>
+                {
+                    Assert.Equal("Stop invoices", Ui.Field<TextBox>(f, "txtName").Text);
+                    Ui.Field<TextBox>(f, "txtKeywords").Text = "invoice";
+                    Ui.Click(f, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdEdit");
                 ui.Click("cmdSave");
             }
             CRule oRule = Assert.Single(Read().PRules.PList);
             Assert.Equal("Stop invoices", oRule.PstrDisplayname);
-            Assert.Equal("invoice;payment", oRule.PstrKeywords);
+            Assert.Equal("invoice", oRule.PstrKeywords);
             Assert.Equal(CRule.RuleFunction.Block, oRule.PFunction);
             Assert.True(oRule.PfDontDownload);
+        }
+
+        [Fact]
+        public void SpamAndVirusSettingsAreSaved()
+        {
+            string strScanFolder = Path.Combine(mFolder, "scan");
+            Directory.CreateDirectory(strScanFolder);
+            CPmgConfig oCfg = Read();
+            oCfg.PLicensePmg.P_AllowVCheck = true;
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdRules");
+                ui.Then<frmAntiSpam>(f =>
+                {
+                    Ui.Field<CheckBox>(f, "chkEnabled").Checked = true;
+                    Ui.Field<ComboBox>(f, "cmbSpamFwd").SelectedIndex = (int)CRules.CSpamAssassin.SPAMASS_Fwd.Discard;
+                    Ui.Click(f, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdSpamDetection");
+                ui.Then<frmAntiVirus>(f =>
+                {
+                    Ui.Field<ComboBox>(f, "cmbDoCheck").SelectedIndex = (int)CVirusCheck.DoIt.Always;
+                    Ui.Field<TextBox>(f, "txtFolder").Text = strScanFolder;
+                    Ui.Field<TextBox>(f, "txtWait").Text = "3";
+                    Ui.Click(f, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdVirusCheck");
+                ui.Click("cmdSave");
+                Assert.Empty(ui.Boxes);
+            }
+            CRules oRules = Read().PRules;
+            Assert.True(oRules.PSpamAssassin.PfEnabled);
+            Assert.Equal(CRules.CSpamAssassin.SPAMASS_Fwd.Discard, oRules.PSpamAssassin.PSpamFwd);
+            Assert.Equal(CVirusCheck.DoIt.Always, oRules.PVirusCheck.PDoVCheck);
+            Assert.Equal(strScanFolder, oRules.PVirusCheck.PstrVCheckInFolder);
+            Assert.Equal(3, oRules.PVirusCheck.PintWaitSeconds);
         }
 
         [Fact]

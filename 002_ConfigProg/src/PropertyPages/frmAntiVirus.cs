@@ -123,7 +123,7 @@ namespace ConfigProg.PropertyPages
                 else if (!CVirusCheck.M_CheckRwPermsInFolder(moPmgConfig.PConfig, strFolder, "pmgpermcheck.tmp", out strErr))
                     strErr = Resources.VCHECK_CheckPermsNOK + "\r\n" + strErr;
             }
-            if (strErr != null)
+            if (!string.IsNullOrEmpty(strErr))
             {
                 MessageBox.Show(this, strErr, Text, MessageBoxButtons.OK, MessageBoxIcon.Exclamation);
                 return;
