@@ -262,7 +262,7 @@ namespace Pmg.Service.Tasks {
 				fTrace = CServiceHost.MCheckFileTrace(strNewFileName, out intTraceFileSize);
 				if (fTrace) {
 					moPop3Rbx.PPop3TraceOption = Rbx.TraceOption.FileAndMemory;
-					moPop3Rbx.PSmtpTraceFile = strNewFileName;
+					moPop3Rbx.PPop3TraceFile = strNewFileName;
 				} else {
 					moPop3Rbx.PPop3TraceOption = Rbx.TraceOption.Off;
 					WriteLog(Ipc.PmgServiceMessage.MsgType.None, string.Format("POP3 trace option has been disabled [{0}]. Excessive trace file size: {1}", moPop3DownloadParms.PTaskNumber, Util.ShowSize(intTraceFileSize)), false, Ipc.PmgServiceMessage.MessageStyle.Error);
