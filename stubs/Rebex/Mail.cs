@@ -127,8 +127,8 @@ namespace Rebex.Mime.Headers
             }
         }
 
-        /// <summary>Adds the address or comma-separated addresses of the text.</summary>
-        public void Add(string addresses) { List.AddRange(InternetAddressList.Parse(addresses)); }
+        /// <summary>Adds the address or comma-separated addresses of the text (none for an empty text).</summary>
+        public void Add(string addresses) { if (!string.IsNullOrWhiteSpace(addresses)) List.AddRange(InternetAddressList.Parse(addresses)); }
 
         public IEnumerator<MailAddress> GetEnumerator() { return List.Mailboxes.Select(m => new MailAddress(m)).ToList().GetEnumerator(); }
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
