@@ -27,6 +27,10 @@ namespace ConfigProg.Wizard
         public void Load(WizardHost.CWizConfig oWizConfig)
         {
             uctlConfig.CTemplateSwitchLanguage.AddItemsToCombobox(cmbDisplayLanguage);
+            // the language in use is shown; selecting it changes nothing
+            foreach (uctlConfig.CTemplateSwitchLanguage oItem in cmbDisplayLanguage.Items)
+                if (oItem.PLangID == ((WizardHost)FindForm()).PUI_Lang)
+                    cmbDisplayLanguage.SelectedItem = oItem;
         }
 
         public void Save()
