@@ -36,7 +36,7 @@ namespace ConfigProg
         private TabPage tabRelay, tabOptions;
         private Label lbNotAllowed, lbNotEnabled, lbListenOn, lbListenPort, lbCheckListen, lbSendTo, lbSendToPort, lbUsername, lbPassword,
             lbHelo, lbMoreRelays, lbMaxMsgSize;
-        private CheckBox chkTakeCareOf, chkAuthLogin, chkIndividualLogin, chkAutoSize, chkArchive, chkDisclaimer;
+        private CheckBox chkTakeCareOf, chkAuthLogin, chkIndividualLogin, chkAutoSize, chkArchive;
         private TextBox txtListenOn, txtListenPort, txtSendTo, txtSendToPort, txtUsername, txtHelo;
         private uctlPassword uctlPassword;
         private uctlSSL uctlSSL;
@@ -107,13 +107,12 @@ namespace ConfigProg
             uctlSizeLimit = new uctlSizelimit { Name = "uctlSizeLimit", Location = new Point(370, 9), Size = new Size(150, 24), PUnit = "kB" };
             chkArchive = new CheckBox { Name = "chkArchive", Text = "Send a copy of each outgoing message to", Location = new Point(8, 46), Size = new Size(260, 22) };
             cmbArchiveRecipient = new ComboBox { Name = "cmbArchiveRecipient", Location = new Point(274, 46), Size = new Size(246, 21), DropDownStyle = ComboBoxStyle.DropDownList };
-            chkDisclaimer = new CheckBox { Name = "chkDisclaimer", Text = "Add the disclaimer to outgoing messages", Location = new Point(8, 80), Size = new Size(300, 22) };
-            cmdRewriteRealNames = new Button { Name = "cmdRewriteRealNames", Text = "Rewrite real names...", Location = new Point(8, 114), Size = new Size(180, 28) };
-            tabOptions.Controls.AddRange(new Control[] { lbMaxMsgSize, chkAutoSize, uctlSizeLimit, chkArchive, cmbArchiveRecipient, chkDisclaimer, cmdRewriteRealNames });
+            cmdRewriteRealNames = new Button { Name = "cmdRewriteRealNames", Text = "Rewrite real names...", Location = new Point(8, 80), Size = new Size(180, 28) };
+            tabOptions.Controls.AddRange(new Control[] { lbMaxMsgSize, chkAutoSize, uctlSizeLimit, chkArchive, cmbArchiveRecipient, cmdRewriteRealNames });
 
             foreach (Control c in new Control[] { txtListenOn, txtListenPort, txtSendTo, txtSendToPort, txtUsername, txtHelo, cmbArchiveRecipient })
                 c.TextChanged += SetDirty;
-            foreach (CheckBox c in new[] { chkTakeCareOf, chkAuthLogin, chkIndividualLogin, chkAutoSize, chkArchive, chkDisclaimer })
+            foreach (CheckBox c in new[] { chkTakeCareOf, chkAuthLogin, chkIndividualLogin, chkAutoSize, chkArchive })
                 c.CheckedChanged += SetDirty;
             uctlPassword.Text_Changed += SetDirty;
             uctlSizeLimit.Value_Changed += SetDirty;
@@ -156,7 +155,6 @@ namespace ConfigProg
             PropertyPages.frmProp.FillRecipientCombo(cmbArchiveRecipient, moPmgConfig.PRecipients, true);
             PropertyPages.frmAntiSpam.SelectRecipient(cmbArchiveRecipient, moOutgoing.PArchiveToRecipient);
             chkArchive.Checked = moOutgoing.PArchiveToRecipient != null;
-            chkDisclaimer.Checked = moOutgoing.P_fAddDisclaimer;
             ShowMoreRelays();
 
             // Outgoing mail is a licence option, SSL another one.
@@ -251,7 +249,6 @@ namespace ConfigProg
                 moOutgoing.P_intManualSizeLimit = uctlSizeLimit.PValue;
             moOutgoing.PArchiveToRecipient = chkArchive.Checked ? oArchive : null;
             moOutgoing.P_strArchiveToSmtpRelay = chkArchive.Checked ? oArchive.PSmtpAddress : string.Empty;
-            moOutgoing.P_fAddDisclaimer = chkDisclaimer.Checked;
             moOutgoing.PAllowSendingOnly = !moOutgoing.P_TakeCareOf && moOutgoing.P_fLic;
             MCheckAndNotifyIpPortParms(FindForm(), moPmgConfig.PInternalMailServer, moOutgoing);
             mfDirty = false;

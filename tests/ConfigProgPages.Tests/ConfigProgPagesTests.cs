@@ -19,7 +19,8 @@ using Xunit;
 namespace ConfigProgPages.Tests
 {
     /// <summary>
-    /// The pages and dialogs of issue 9 in the main window, on a configuration folder of their own
+    /// The POP3 account, rule, spam, virus and connection dialogs and the Outgoing and About pages
+    /// in the main window, on a configuration folder of their own
     /// (no licence; a test that needs a licence option sets it on its own CLicensePmg object).
     /// </summary>
     public class ConfigProgPagesTests : IDisposable

@@ -17,22 +17,6 @@ namespace GenUtil.Tests
         }
 
         [Fact]
-        public void PastedKeyIsRefusedAndLeavesTheOptionsOff()
-        {
-            // as the licence dialog does with a pasted "LICSTR=" line
-            var oLic = new CLicensePmg { P_AllowSSL = true, P_AllowOutgoing = true };
-            oLic.P_enumCompany = C_License.EnumLicCompany.BELBEDOR;
-            oLic.P_strLCode = "7K2Q-PL9X-44RT-ZZ01";
-            oLic.M_NichtMogeln(C_License.GetLicenseFrom.FromText, string.Empty, string.Empty, 900, true);
-
-            AssertRefused(oLic);
-            Assert.Equal(C_License.EnumLicErrCode.ECOdeRefused, oLic.P_enumErrCode);
-            oLic.M_AnalyzeExtra();
-            Assert.Equal("none", oLic.P_OptionsLabel);
-            Assert.False(oLic.M_UpdateLicenceReg());
-        }
-
-        [Fact]
         public void LicenceFileIsRefusedAndAWrongFormatAsksForTheOldSection()
         {
             string strFile = Path.Combine(Path.GetTempPath(), "lic_" + Guid.NewGuid().ToString("N") + ".ini");

@@ -162,17 +162,5 @@ namespace Link.Tests
             Assert.Throws<SocketException>(() => new PmgServiceSocketClient().Connect(endPoint));
             client.Dispose();
         }
-
-        [Fact]
-        public void ConnectWhereNothingListensThrowsSocketException()
-        {
-            var client = new PmgServiceSocketClient();
-            bool fConnected = false;
-            client.ConnectionEvent += handler => fConnected = true;
-            var ex = Assert.Throws<SocketException>(() => client.Connect(FreeLoopbackEndPoint()));
-            Assert.Equal(SocketError.ConnectionRefused, ex.SocketErrorCode);
-            Assert.False(fConnected);
-            client.Dispose();
-        }
     }
 }

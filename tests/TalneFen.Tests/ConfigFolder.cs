@@ -20,13 +20,6 @@ namespace TalneFen.Tests
 
         public CConfig NewConfig() => new CConfig(PIniFile, string.Empty, "SOFTWARE\\Belbedor\\BELBEDOR MailGate", true);
 
-        public COutgoing NewOutgoing(CConfig oConfig, CRecipients oRecipients)
-        {
-            string strMsg;
-            bool fFatal;
-            return new COutgoing(oConfig, new CInternalMailServer(oConfig), oRecipients, true, out strMsg, out fFatal);
-        }
-
         public void Dispose()
         {
             try { Directory.Delete(PFolder, true); } catch (IOException) { }

@@ -402,21 +402,15 @@ namespace TalneFen {
             mstrFromInMessage = string.Empty;
             try
             {
-                MimeKit.HeaderList headers = MimeKit.HeaderList.Load(this.P_FileName);
-                string strSubject = headers[MimeKit.HeaderId.Subject];
-                if (strSubject != null)
+                Rebex.Mail.MailMessage oMessage = new Rebex.Mail.MailMessage();
+                oMessage.Load(this.P_FileName);
+                if (oMessage.Subject != null)
                 {
-                    mstrCompleteSubject = strSubject;
+                    mstrCompleteSubject = oMessage.Subject;
                 }
-                MimeKit.InternetAddressList addrs;
-                string strFrom = headers[MimeKit.HeaderId.From];
-                if (strFrom != null && MimeKit.InternetAddressList.TryParse(strFrom, out addrs))
+                if (oMessage.From.Count > 0)
                 {
-                    foreach (MimeKit.MailboxAddress mbx in addrs.Mailboxes)
-                    {
-                        mstrFromInMessage = mbx.Address;
-                        break;
-                    }
+                    mstrFromInMessage = oMessage.From[0].Address;
                 }
                 return string.Empty;
             }

@@ -100,7 +100,7 @@ namespace TalneFen
         const string INIPARM_EnableChunking = "Enable chunking";
         const string INIPARM_Archive = "Archive";
         const string TAG_ArchiveToSmtpRelay = "X";
-        const string INIPARM_AddDisclaimer = "Add Disclaimer";
+        const string INIPARM_AddDisclaimer = "Add Disclaimer"; // NOT USED: Is not used. Disclaimer setting per recipient.
         const string INIPARM_AllowIdentifiedOnly = "Allow only known SMTP sender address";
         const string INIPARM_Warn4NotIdentified = "Send warning for unknown SMTP sender address";
         const string INIPARM_SmtpCliDSNDefault = "Default DSN Options";
@@ -914,7 +914,6 @@ namespace TalneFen
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_DoIndividualLogin, P_fDoIndividualLogin);
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_RewriteRealNames, P_fRewriteRealNames);
             fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_Archive, P_strArchiveToSmtpRelay ?? string.Empty);
-            fOk &= oIniR.Write(SECTION_Outgoing, INIPARM_AddDisclaimer, P_fAddDisclaimer);
             fOk &= P_SmtpRelays == null || P_SmtpRelays.MToFile(ref mstrSaveErrMsg);
 
             return fOk;
@@ -1042,7 +1041,6 @@ namespace TalneFen
             P_fDoIndividualLogin = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_DoIndividualLogin, false);
 
             P_fRewriteRealNames = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_RewriteRealNames, false);
-            P_fAddDisclaimer = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_AddDisclaimer, false);
             P_AllowIdentifiedOnly = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_AllowIdentifiedOnly, false);
             P_Warn4NotIdentified = oIniR.ReadBoolean(SECTION_Outgoing, INIPARM_Warn4NotIdentified, false);
 
