@@ -1273,20 +1273,21 @@ Public Class C_SmtpClient
     Private Sub AsyncDisconnectDone(ByVal asyncResult As System.IAsyncResult)
         Dim oSmtpParms As CSmtpParms = DirectCast(asyncResult.AsyncState, CSmtpParms)
         Dim strErrMsg As String
+        Dim fOk As Boolean = False
         Try
             strErrMsg = Rebex.Legacy.SmtpExtensions.EndDisconnect(Me.moSmtpCli, asyncResult)
-            RaiseEvent EDisconnectDone(True, strErrMsg)
+            fOk = True
         Catch ex As Exception
-            Try
-                'async error (exception): report failure:
-                strErrMsg = C_SmtpClient.SmtpExceptionErrMsg(ex, "Disconnect", Me.mstrServerResponse, Nothing)
-                Dim fOk As Boolean = False
-                RaiseEvent EDisconnectDone(fOk, strErrMsg)
-            Catch
-            End Try
+            'async error (exception): report failure:
+            strErrMsg = C_SmtpClient.SmtpExceptionErrMsg(ex, "Disconnect", Me.mstrServerResponse, Nothing)
         End Try
+        'disposed before the event: a connect that the event lets go on makes a new object
         Me.mfSmtpDisconnectInProgress = False
         Try : Me.moSmtpCli.Dispose() : Catch : End Try
+        Try
+            RaiseEvent EDisconnectDone(fOk, strErrMsg)
+        Catch
+        End Try
     End Sub
 
     Public Sub M_CloseImmediate()

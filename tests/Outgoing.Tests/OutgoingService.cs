@@ -70,6 +70,12 @@ namespace Outgoing.Tests
 
         public CServiceHost PHost { get { return moHost; } }
 
+        /// <summary>Starts the senders on what is queued, as the service does.</summary>
+        public void Dequeue()
+        {
+            Call("OutDeQStart");
+        }
+
         /// <summary>One pass of the queue maintenance, as the service's timer starts it on each tick.</summary>
         public void QueueMaintenance()
         {

@@ -57,6 +57,66 @@ namespace Outgoing.Tests
         }
 
         [Fact]
+        public void RelayPasswordSavedByTheConfigProgram_IsSentToTheRelay()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer("mainuser", "S3cret pass"))
+            using (var oService = new OutgoingService(oInternal.Port, oRelay.Port, true))
+            {
+                COutgoing oOutgoing = oService.PConfig.POutgoing;
+                oOutgoing.P_fAuthLogin = true;
+                oOutgoing.P_strUsername = "mainuser";
+                oOutgoing.P_strPassword = "S3cret pass";
+                Assert.True(oOutgoing.M_ToFile());
+                oOutgoing.P_strPassword = string.Empty;
+                string strMsg = string.Empty;
+                oOutgoing.MRefresh(false, ref strMsg);
+
+                oService.Send("With login", "bob@outside.test");
+                Assert.True(oService.Wait(() => oRelay.Received.Count == 1 && oService.PQueue.Length == 0, 60), "not sent or still queued");
+            }
+        }
+
+        [Fact]
+        public void RecipientDeferredByTheRelay_IsSentWhenTheRelayTakesIt_AndTheSenderIsNotToldBefore()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, oRelay.Port, true))
+            {
+                oRelay.DeferredRecipients.Add("slow@outside.test");
+                oService.Send("Minutes", "ok@outside.test", "slow@outside.test");
+                Assert.True(oService.Wait(() => oService.PQueue.Any(m => m.P_IsFrozen), 60), "not held for the deferred recipient");
+                Assert.Equal(new[] { "ok@outside.test" }, oRelay.Received.Single().RcptTo);
+
+                oRelay.DeferredRecipients.Clear();
+                Assert.True(oService.Wait(() => oRelay.Received.Count == 2 && oService.PQueue.Length == 0, 150), "not sent after the freeze");
+                Assert.Equal(new[] { "slow@outside.test" }, oRelay.Received[1].RcptTo);
+                Assert.Empty(oInternal.Received);
+            }
+        }
+
+        [Fact]
+        public void MessageAboveTheAlternateSwitch_AfterOneThroughTheMainRelay_IsRecordedAsSent()
+        {
+            using (var oInternal = new SmtpTestServer())
+            using (var oRelay = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, oRelay.Port, false))
+            {
+                // the alternate relay: the same server under another name, so the main one is left
+                oService.PConfig.POutgoing.P_strSendTo2 = "localhost";
+                oService.PConfig.POutgoing.P_lngSwitchToAltForRecips = 2;
+                oService.Send("Few", "bob@outside.test");
+                oService.Send("Many", "a@outside.test", "b@outside.test", "c@outside.test");
+                oService.Dequeue();
+
+                Assert.True(oService.Wait(() => oRelay.Received.Count == 2 && oService.PQueue.Length == 0, 60), "not sent or still queued");
+                Assert.Equal(3, oRelay.Received[1].RcptTo.Count);
+                Assert.Empty(oInternal.Received);
+            }
+        }
+
+        [Fact]
         public void DeleteAndFreezeRequests_RemoveOneMessageAndHoldAnother()
         {
             using (var oInternal = new SmtpTestServer())

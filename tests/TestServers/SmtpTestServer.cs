@@ -17,7 +17,7 @@ namespace TestServers
 
     /// <summary>
     /// An SMTP server (EHLO/HELO, AUTH PLAIN/LOGIN when a password is set, MAIL, RCPT, DATA, RSET, NOOP, QUIT)
-    /// that keeps what it receives. Recipients in RefusedRecipients get 550.
+    /// that keeps what it receives. Recipients in RefusedRecipients get 550, those in DeferredRecipients 451.
     /// </summary>
     public sealed class SmtpTestServer : LineServer
     {
@@ -30,11 +30,13 @@ namespace TestServers
             User = user;
             Password = password;
             RefusedRecipients = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
+            DeferredRecipients = new HashSet<string>(StringComparer.OrdinalIgnoreCase);
         }
 
         public string User { get; private set; }
         public string Password { get; private set; }
         public ISet<string> RefusedRecipients { get; private set; }
+        public ISet<string> DeferredRecipients { get; private set; }
 
         public IList<ReceivedMessage> Received
         {
@@ -97,6 +99,7 @@ namespace TestServers
                         var to = Address(line.Substring(8));
                         if (from == null) writer.WriteLine("503 5.5.1 MAIL first");
                         else if (RefusedRecipients.Contains(to)) writer.WriteLine("550 5.1.1 <" + to + ">: recipient refused");
+                        else if (DeferredRecipients.Contains(to)) writer.WriteLine("451 4.7.1 <" + to + ">: try again later");
                         else { rcpt.Add(to); writer.WriteLine("250 2.1.5 OK"); }
                         break;
                     case "DATA":

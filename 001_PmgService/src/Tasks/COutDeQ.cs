@@ -590,7 +590,14 @@ namespace Pmg.Service.Tasks
 							mOutDeQs.MIncrementSentMsgCount(oOblavikMsg.P_Size);
 					}
 					//
-					oOblavikMsg.P_Done= true;
+					//recipients deferred with 4xx are tried again after the freeze;
+					//until then, only permanent errors are reported:
+					oOblavikMsg.P_Done= string.IsNullOrEmpty(oOblavikMsg.MSmtpResults_GetFirstTempError(true));
+					if (!oOblavikMsg.P_Done)
+					{
+						fNotify= oOblavikMsg.P_SmtpResultsCurrent_HasPermanentErrors;
+						TempErrorFreezeMsg(oOblavikMsg, fSendDirect);
+					}
 					oOblavikMsg.P_SendNotification= fNotify ?
 						COblavikSmtpMsg.Notification.NotifyOnly : //partial success
 						COblavikSmtpMsg.Notification.None; //complete success

@@ -628,9 +628,28 @@ namespace TalneFen
             return fWarnings;
         }
 
+        /// <summary>
+        /// Stored passwords of the ini file: Base64 of the UTF-8 text. A value that is not Base64
+        /// (written by hand) is taken as it stands.
+        /// </summary>
         public static string Schluessel(string strIn, bool fEncode)
         {
-            return string.Empty;
+            if (string.IsNullOrEmpty(strIn))
+            {
+                return string.Empty;
+            }
+            if (fEncode)
+            {
+                return Convert.ToBase64String(System.Text.Encoding.UTF8.GetBytes(strIn));
+            }
+            try
+            {
+                return System.Text.Encoding.UTF8.GetString(Convert.FromBase64String(strIn));
+            }
+            catch (FormatException)
+            {
+                return strIn;
+            }
         }
 
         public static string SafeCommaSep(string strIn, bool fEncode)
