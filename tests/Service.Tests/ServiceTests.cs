@@ -203,6 +203,26 @@ namespace Service.Tests
         }
 
         [Fact]
+        public void MessageAfterOneLeftOnTheServerIsDeleted()
+        {
+            var smtp = Server(new SmtpTestServer());
+            var pop3 = Server(new Pop3TestServer("sales", "pw"));
+            pop3.AddMessage(Message("kept@outside.example", "alice@corp.example", "kept on the server"));
+            pop3.AddMessage(Message("next@outside.example", "bob@corp.example", "next"));
+            // alice's messages stay on the server (for 7 days), bob's do not
+            WriteConfig(smtp.Port, new[] { pop3 }, 7,
+                new[] { "alice@corp.example", "sales@127.0.0.1", "Y" },
+                new[] { "bob@corp.example", "sales@127.0.0.1" });
+
+            RunConsole(
+                When(() => true, "1"),
+                When(() => SessionsInConnectLog() == 1, "Q"));
+
+            Assert.Equal(2, smtp.Received.Count);
+            Assert.Contains("Subject: kept on the server", pop3.Mailbox.Single());
+        }
+
+        [Fact]
         public void MessageInTwoAccountsIsDeliveredOnceToTheSameRecipient()
         {
             var smtp = Server(new SmtpTestServer());

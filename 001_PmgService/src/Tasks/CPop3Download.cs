@@ -540,6 +540,7 @@ namespace Pmg.Service.Tasks {
       GTNextM_CheckIfTooBig();
       mstrCurrentMsgUID = string.Empty;
       mfAlreadyDownloaded = false;
+      mfDontDelete = false;
       mfWriteToNewSection = true;
       mintAlreadyDownloaded = 0;
       mtimeLastProgress = DateTime.Now;
