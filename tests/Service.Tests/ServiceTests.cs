@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Reflection;
 using System.Resources;
 using System.Threading;
 using Microsoft.Win32;
@@ -220,6 +221,36 @@ namespace Service.Tests
 
             Assert.Equal(2, smtp.Received.Count);
             Assert.Contains("Subject: kept on the server", pop3.Mailbox.Single());
+        }
+
+        [Fact]
+        public void RuleOnTheSubjectSendsTheWholeMessageToAdmin()
+        {
+            var smtp = Server(new SmtpTestServer());
+            var pop3 = Server(new Pop3TestServer("sales", "pw"));
+            pop3.AddMessage(Message("m1@outside.example", "alice@corp.example", "monthly report"));
+            WriteConfig(smtp.Port, new[] { pop3 }, 0,
+                new[] { "alice@corp.example", "sales@127.0.0.1" },
+                new[] { "admin@corp.example", "sales@127.0.0.1" });
+            // "Message as it is" to admin for a subject with "report"
+            File.WriteAllText(Path.Combine(mstrConfigFolder, "PmgRules.xml"),
+                "<Content_Rules_Root><Rule Name=\"reports\" Enabled=\"1\" Function=\"0\" Where=\"0\" Keywords=\"report\" Dest1=\"admin@corp.example\" WhatToDest1=\"0\" /></Content_Rules_Root>");
+
+            using (var host = new CServiceHost())
+            {
+                host.OnStart(new string[0]);
+                // No licence key can be made: the configuration's own licence object gets the rules option.
+                var config = (ConfigProg.CPmgConfig)typeof(CServiceHost).GetField("moPmgConfig", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(host);
+                config.PLicensePmg.P_AllowRules = true;
+                config.PRules.MRefresh(true);
+                host.OnCustomCommand(1);
+                Assert.True(WaitFor(() => pop3.Mailbox.Count == 0 && LogFiles("Connect*.txt").Length == 1));
+                host.OnStop();
+            }
+
+            ReceivedMessage copy = smtp.Received.Single();
+            Assert.Equal(new[] { "admin@corp.example" }, copy.RcptTo);
+            Assert.Contains("Hello.", copy.Data);
         }
 
         [Fact]

@@ -137,6 +137,8 @@ namespace TalneFen
 
         /// <summary>
         /// First enabled rule that matches, in list order; never a hit while rules are not licensed.
+        /// On headers only, a rule that needs the downloaded message (not a pass-through, not
+        /// "don't download") is no hit yet: the check of the whole message finds it.
         /// </summary>
         public bool M_ContentCheck(bool fOnlyHeaders, string strSubject, C_Pop3AccountRebex oPop3, CPop3Account oPop3Account, out CRule oActiveRule, out string strReason)
         {
@@ -147,6 +149,7 @@ namespace TalneFen
             {
                 if (oRule.MMatches(fOnlyHeaders, strSubject, oPop3, oPop3Account, out strReason))
                 {
+                    if (fOnlyHeaders && oRule.PFunction != CRule.RuleFunction.PassThrough && !oRule.PfDontDownload) return false;
                     oActiveRule = oRule;
                     return true;
                 }
