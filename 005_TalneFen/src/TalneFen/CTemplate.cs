@@ -190,17 +190,17 @@ namespace TalneFen
             switch (enuType)
             {
                 case TemplateType.TooBigNotification:
-                    return "SubjectPrefix=[Too big] \r\nPrefix1=(subject not available)\r\n\r\nA message of %MessageSize% in the mailbox %Pop3UserName% on %Pop3Server% exceeds the size limit of %SizeLimit% and was not downloaded.\r\n[WillBeDeleted]It will be deleted from the server in %DeletedInDays% days.[/WillBeDeleted]\r\n";
+                    return "SubjectPrefix=[Too big] \r\nPrefix1=(subject not available)\r\n\r\nA message of %MessageSize% in the mailbox %Pop3UserName% on %Pop3Server% exceeds the size limit of %SizeLimit% and was not downloaded.\r\n[WillBeDeleted]It will be deleted from the server in %DeletedInDays% days.[/WillBeDeleted]\r\n\r\n%MessageHeaders%\r\n";
                 case TemplateType.Intercepted:
-                    return "SubjectPrefix=[Intercepted] \r\n\r\nThe attached message was intercepted by a content-checking rule.\r\n";
+                    return "SubjectPrefix=[Intercepted] \r\n\r\nA message in the mailbox %Pop3UserName% on %Pop3Server% was intercepted by a content-checking rule: %ErrorMessage%\r\n\r\n%MessageHeaders%\r\n";
                 case TemplateType.VirusInfected:
-                    return "SubjectPrefix=[Virus] \r\n\r\nA virus was found in a message and it was blocked.\r\n[InfectedAttached]The infected message is attached.[/InfectedAttached]\r\n";
+                    return "SubjectPrefix=[Virus] \r\n\r\nA virus was found in a message of %MessageSize% in the mailbox %Pop3UserName% on %Pop3Server% and it was blocked.\r\nAttachments: %ListOfAttachments%\r\n[InfectedAttached]The infected message (%FileContainingMessage%) is attached.[/InfectedAttached]\r\n\r\n%MessageHeaders%\r\n";
                 case TemplateType.BounceMsg_1_UnknownAddr:
-                    return "SubjectPrefix=Undeliverable: \r\n\r\nYour message could not be delivered: the address is unknown here.\r\n";
+                    return "SubjectPrefix=Undeliverable: %MsgSubject%\r\n\r\nYour message \"%MsgSubject%\" could not be delivered to %UnsuccessfulRecipients%: the address is unknown here.\r\n\r\n%MessageHeaders%\r\n";
                 case TemplateType.BounceMsg_2_LeftCompany:
-                    return "SubjectPrefix=Undeliverable: \r\n\r\nYour message could not be delivered: the addressee has left the organisation.\r\n";
+                    return "SubjectPrefix=Undeliverable: %MsgSubject%\r\n\r\nYour message \"%MsgSubject%\" could not be delivered to %UnsuccessfulRecipients%: the addressee has left the organisation.\r\n\r\n%MessageHeaders%\r\n";
                 case TemplateType.BounceMsg_3_TooBig:
-                    return "SubjectPrefix=Undeliverable: \r\n\r\nYour message of %MessageSize% exceeds the size limit of %SizeLimit% and was not delivered.\r\n";
+                    return "SubjectPrefix=Undeliverable: %MsgSubject%\r\n\r\nYour message \"%MsgSubject%\" of %MessageSize% to %UnsuccessfulRecipients% exceeds the size limit of %SizeLimit% and was not delivered.\r\n\r\n%MessageHeaders%\r\n";
                 case TemplateType.Out_SentSucc:
                     return "SubjectPrefix=Delivered: \r\n\r\nYour message queued on %Queued% was delivered to: %Recipients%\r\n";
                 case TemplateType.Out_SentSuccUnsucc:
@@ -210,7 +210,7 @@ namespace TalneFen
                 case TemplateType.Out_NotSentGeneric:
                     return "SubjectPrefix=Not sent: \r\n\r\nYour message could not be sent: %Error%\r\n";
                 case TemplateType.Out_SmtpError:
-                    return "SubjectPrefix=Not delivered: \r\n\r\nThe mail server refused your message for %Recipients%:\r\n%Results%\r\n";
+                    return "SubjectPrefix=Not delivered: \r\n\r\nYour message queued on %Queued% for %Recipients% was not delivered.\r\n%Error%\r\n%Results%\r\n";
                 case TemplateType.Out_NotSentTooBig:
                     return "SubjectPrefix=Not sent: \r\n\r\nYour message of %Size% exceeds the size limit of %SizeLimit% and was not sent.\r\n";
                 case TemplateType.Out_DeletedByAdmin:
