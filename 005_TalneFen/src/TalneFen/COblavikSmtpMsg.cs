@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 
 //for SMTP exchange:
 using GenUtilC;
@@ -476,7 +477,8 @@ namespace TalneFen {
             strText = CUtil.ReplaceCaseInsensitive(strText, "%Recipients%", this.P_RcptToToString);
             strText = CUtil.ReplaceCaseInsensitive(strText, "%Queued%", this.P_DateQueuedToString);
             strText = CUtil.ReplaceCaseInsensitive(strText, "%Size%", this.P_SizeToString);
-            strText = CUtil.ReplaceCaseInsensitive(strText, "%Results%", this.P_RcptToResult2Notify == null ? string.Empty : string.Join(Environment.NewLine, this.P_RcptToResult2Notify.ToArray()));
+            strText = CUtil.ReplaceCaseInsensitive(strText, "%Results%", this.P_RcptToResult2Notify == null ? string.Empty : string.Join(Environment.NewLine,
+                this.P_RcptToResult2Notify.Select((r, i) => (this.P_RcptTo2Notify != null && i < this.P_RcptTo2Notify.Count ? MCleanAddr(this.P_RcptTo2Notify[i]) + ": " : string.Empty) + r).ToArray()));
             return CUtil.ReplaceCaseInsensitive(strText, "%Error%", strError ?? this.P_ErrorInfo ?? string.Empty);
         }
         public string MGetMsgTxtDeletedByAdmin(ref string strPrefix)
