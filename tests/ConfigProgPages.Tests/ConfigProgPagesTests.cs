@@ -100,6 +100,34 @@ namespace ConfigProgPages.Tests
         }
 
         [Fact]
+        public void Pop3AccountMadeWithNewInTheRecipientDialogIsSelectedAndSaved()
+        {
+            using (var ui = new Ui(Read()))
+            {
+                ui.Click("cmdRecips");
+                ui.Then<frmPropsRecipient>(r =>
+                {
+                    ui.Then<frmPropsPop3Account>(f =>
+                    {
+                        Ui.Field<TextBox>(f, "txtServer").Text = "pop.example.com";
+                        Ui.Field<TextBox>(f, "txtUsername").Text = "dora";
+                        Ui.Field<uctlPassword>(f, "uctlPassword").txtPassword.Text = "secret";
+                        Ui.Click(f, "cmdSave");
+                    });
+                    Ui.Click(r, "cmdPop3AccountAdd");
+                    Assert.Equal("dora@pop.example.com", Ui.Field<ComboBox>(r, "cmbPop3Account").Text);
+                    Ui.Field<TextBox>(r, "txtSmtpAddress").Text = "dora@example.com";
+                    Ui.Click(r, "cmdSave");
+                });
+                Ui.Click(ui.Page, "cmdNew");
+                ui.Click("cmdSave");
+            }
+            CPmgConfig oCfg = Read();
+            CPop3Account oAccount = Assert.Single(oCfg.PPop3Accounts.PList);
+            Assert.Equal("dora@example.com", Assert.Single(oAccount.RelatedRecipients(oCfg.PRecipients)).PSmtpAddress);
+        }
+
+        [Fact]
         public void RuleMadeInFrmPropsRuleIsSaved()
         {
             CPmgConfig oCfg = Read();

@@ -686,6 +686,30 @@ namespace ConfigProg.PropertyPages
 
 		private void cmdPop3AccountProps_Click(object sender, System.EventArgs e)
 		{
+			this.Pop3AccountDialog(this.SelectedPop3Account());
+		}
+
+		private void cmdPop3AccountAdd_Click(object sender, System.EventArgs e)
+		{
+			this.Pop3AccountDialog(null);
+		}
+
+		/// <summary>
+		/// Opens the account (null: a new one) as the POP3 account page does; on Save the list is
+		/// filled again with that account selected.
+		/// </summary>
+		private void Pop3AccountDialog(CPop3Account oPop3Account)
+		{
+			frmPropsPop3Account frm = new frmPropsPop3Account(this.moPmgConfig, oPop3Account);
+			if (frm.ShowDialog(this) == DialogResult.OK)
+			{
+				if (oPop3Account == null)
+				{
+					this.moPop3AccountsForList.PList.Add(frm.PPop3Account);
+				}
+				frmProp.FillPop3Combo(this.cmbPop3Account, this.moPop3AccountsForList);
+				this.cmbPop3Account.Text = frm.PPop3Account.PstrLabel;
+			}
 		}
 
 
@@ -932,6 +956,7 @@ namespace ConfigProg.PropertyPages
             resources.ApplyResources(this.cmdPop3AccountAdd, "cmdPop3AccountAdd");
             this.cmdPop3AccountAdd.Name = "cmdPop3AccountAdd";
             this.cmdPop3AccountAdd.UseVisualStyleBackColor = true;
+            this.cmdPop3AccountAdd.Click += new System.EventHandler(this.cmdPop3AccountAdd_Click);
             // 
             // cmdPop3AccountProps
             // 
