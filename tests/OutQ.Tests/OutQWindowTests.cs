@@ -165,6 +165,21 @@ namespace OutQ.Tests
                     Rows(frm).Select(r => string.Join("|", r.Split('|').Skip(2))));
             }
         }
+
+        [Fact]
+        public void FreezeWithNothingSelected_FreezesAllMessages()
+        {
+            QueueThreeMessages();
+            using (frmOutQ frm = OpenWindow())
+            using (new DialogAnswerer { FreezeUntil = DateTime.Today.AddDays(2) })
+            {
+                Select(frm, -1);
+                Control<Button>(frm, "cmdFreeze").PerformClick();
+
+                Assert.Equal(new[] { "PmgQUEUED1.tmp", "PmgQUEUED2.tmp", "PmgQUEUED3.tmp" },
+                    new CMsgsToDeleteFreeze(moOutgoing).PMsgsToFreeze.Select(f => f.P_FileKey).OrderBy(k => k));
+            }
+        }
     }
 
     /// <summary>

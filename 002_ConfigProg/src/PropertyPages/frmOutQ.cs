@@ -137,7 +137,7 @@ namespace ConfigProg.PropertyPages
         private void FreezeMessages()
         {
             List<ListViewItem> items = SelectedOrAll(lvwQueue.SelectedItems.Count == 0);
-            using (frmOutQFreeze frm = new frmOutQFreeze(items.All(i => (bool)i.Tag), items.All(i => !(bool)i.Tag)))
+            using (frmOutQFreeze frm = new frmOutQFreeze(items.All(i => (bool)i.Tag), items.All(i => !(bool)i.Tag), lvwQueue.SelectedItems.Count == 0))
             {
                 if (frm.ShowDialog(this) != DialogResult.OK)
                     return;

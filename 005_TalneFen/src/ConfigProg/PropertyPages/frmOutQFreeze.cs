@@ -10,9 +10,13 @@ namespace ConfigProg.PropertyPages
 
 	#region Kontruktor/ Destruktor ...
 
-    public frmOutQFreeze(bool fAllSelFrozen, bool fAllSelUnfrozen) 
+    public frmOutQFreeze(bool fAllSelFrozen, bool fAllSelUnfrozen, bool fNoneSelected) 
     {
         InitializeComponent();
+
+        // With no message selected the dialog acts on all messages.
+        radioAll.Checked = fNoneSelected;
+        radioSelected.Enabled = !fNoneSelected;
 
         // If the selection holds both frozen and unfrozen messages, both flags are false and no
         // action is preselected, so OK starts disabled.
