@@ -148,6 +148,25 @@ namespace Wizard.Tests
             Assert.Equal("de", Thread.CurrentThread.CurrentUICulture.Name);
         }
 
+        [Fact]
+        public void UnsetLanguageShowsAsEnglishOnTheWelcomePage()
+        {
+            File.WriteAllText(IniFile, "[Options]\r\n");
+            CPmgConfig oCfg = Read();
+            var d = new WizardDriver();
+            object oLangShown = null;
+            d.Steps.Add(w =>
+            {
+                oLangShown = ((uctlConfig.CTemplateSwitchLanguage)d.Field<ComboBox>(d.Page, "cmbDisplayLanguage").SelectedItem)?.PLangID;
+                d.Answer = DialogResult.Yes;
+                d.Click("cmdCancel");
+            });
+            d.Run(() => ShowWizard(oCfg));
+
+            Assert.Single(d.Hosts);
+            Assert.Equal(CConfig.LangID.English, oLangShown);
+        }
+
         private static string Res(string strName)
         {
             return new System.Resources.ResourceManager("ConfigProg.Properties.Resources", typeof(WizardHost).Assembly).GetString(strName);
