@@ -60,8 +60,8 @@ namespace ConfigProg
             resources.ApplyResources(this, "$this");
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.BackColor = System.Drawing.Color.White;
-            this.Controls.Add(this.cmdShow);
             this.Controls.Add(this.txtPassword);
+            this.Controls.Add(this.cmdShow);
             this.Name = "uctlPassword";
             this.ResumeLayout(false);
             this.PerformLayout();
