@@ -122,6 +122,7 @@ namespace ConfigProgPages.Tests
                 });
                 Ui.Click(ui.Page, "cmdNew");
                 ui.Click("cmdSave");
+                Assert.Empty(ui.Boxes);
             }
             CPmgConfig oCfg = Read();
             CPop3Account oAccount = Assert.Single(oCfg.PPop3Accounts.PList);

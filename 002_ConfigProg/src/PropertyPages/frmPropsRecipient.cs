@@ -509,10 +509,15 @@ namespace ConfigProg.PropertyPages
 
 		private void cmdSave_click(object sender, System.EventArgs e)
 		{
+			// set before UpdateRecipient: under Mono its DialogResult closes the form at once
+			this.mfSaveClicked = true;
 			if (this.UpdateRecipient())
 			{
-				this.mfSaveClicked = true;
 				this.Close();
+			}
+			else
+			{
+				this.mfSaveClicked = false;
 			}
 		}
 
