@@ -482,7 +482,8 @@ namespace TalneFen {
         public string MGetMsgTextSent(bool fSendDirect, bool fNotDoneAndDirect, bool fDeleteWhenSent, out string strPrefix, out bool fSendWholeMsg)
         {
             bool fSomeOK = this.P_SmtpResult2NotifyHasAtLeast1Successful;
-            bool fSomeBad = HasResult(this.P_RcptToResult2Notify, false, true) || fNotDoneAndDirect;
+            // a message removed before its transfer is done did not reach the recipients still pending
+            bool fSomeBad = HasResult(this.P_RcptToResult2Notify, false, true) || fNotDoneAndDirect || (fDeleteWhenSent && !this.P_Done);
             fSendWholeMsg = fSomeBad;
             CTemplate oTemplate = !fSomeBad ? moOutgoing.P_MsgTemplateSentSucc : fSomeOK ? moOutgoing.P_MsgTemplateSentSuccUnsucc : moOutgoing.P_MsgTemplateSentUnsucc;
             return MsgText(oTemplate, out strPrefix, null);
