@@ -1612,15 +1612,16 @@ namespace Pmg.Service
     {
     }
     /// <summary>
-    /// Custom command 1 starts a download at once. Command 2 reloads the configuration. Other
-    /// values are ignored.
+    /// Custom command 1 starts a download at once unless a session is running. Command 2 reloads
+    /// the configuration. Other values are ignored.
     /// </summary>
     public void OnCustomCommand(int command)
     {
       switch (command)
       {
         case 1 :
-          StartPop3Downloads(false);
+          if (!PSessionInProgress)
+            StartPop3Downloads(false);
           break;
         case 2:
           ReadParms(true);
