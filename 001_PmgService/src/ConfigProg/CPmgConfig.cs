@@ -55,9 +55,12 @@ namespace ConfigProg
             ReadConfig(out fSuccess, out listErrMsgs);
             if (fSuccess)
             {
-                // Replaces ReadConfig's list, which is null when ReadConfig succeeded with no
-                // messages, so the service data errors below have a list to go into.
-                listErrMsgs = new List<string>();
+                // ReadConfig's list is null when ReadConfig succeeded with no messages, so a new
+                // one is made then for the service data errors below to go into.
+                if (listErrMsgs == null)
+                {
+                    listErrMsgs = new List<string>();
+                }
 
                 string strErrMsg;
                 // Needs POutgoing, which ReadConfig creates, so this must come after a successful
