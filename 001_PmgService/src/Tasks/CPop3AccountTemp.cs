@@ -30,6 +30,8 @@ namespace Pmg.Service.Tasks
 			// The ID is cleaned before lookup, so callers may pass the raw header value and still
 			// match the stored key.
 			strMsgID= CIncMsgID.CleanMsgID(strMsgID);
+			lock(msyncIncMsgIDsAccess)
+			{
 			if(PIncMsgIDs!= null && PIncMsgIDs.ContainsKey(strMsgID))
 				{
 				CIncMsgID oMsgID= PIncMsgIDs[strMsgID];
@@ -41,6 +43,7 @@ namespace Pmg.Service.Tasks
 					{ datFirstSeen= CIncMsgID.DATE_FirstSeen_Default; }
 				return true;
 				}
+			}
 			datFirstSeen= null;
 			fWasTooBig= false;
 			return false;
