@@ -453,7 +453,7 @@ namespace Pmg.Service.Tasks {
 		void moPop3_EPop3Disconnected(Rbx.Pop3State oldState) {
 			mfConnectedToPop3 = false;
 			System.Threading.Thread.CurrentThread.CurrentUICulture = mcurrCult;
-			if (mfSmtpTakesCare || moSpamCheckEC.PCurrentlyWorking) {
+			if (mfSmtpTakesCare || (moSpamCheckEC != null && moSpamCheckEC.PCurrentlyWorking)) {
 				string strErrMsg = Res.GEN_Error + string.Format(": Unexpected disconnection from POP3 server. Waiting for end of message transfer to internal mail server (old state: {0}).", oldState);
 				WriteLog(strErrMsg, false, Ipc.PmgServiceMessage.MessageStyle.Error);
 				return;
@@ -531,7 +531,7 @@ namespace Pmg.Service.Tasks {
       } catch (Exception oEx) {
         WriteLog(Res.GEN_Error + string.Format("while handling next message: {0}", Util.RemoveAllCrLf(oEx.Message)), false, Ipc.PmgServiceMessage.MessageStyle.Error);
         string strErrMsg;
-        moSpamCheckEC.M_CleanupTempFile(out strErrMsg);
+        if (moSpamCheckEC != null) moSpamCheckEC.M_CleanupTempFile(out strErrMsg);
         AbortCurrentAccount(true, false, false);
       }
 		}	// GotoNextItem
@@ -957,9 +957,8 @@ namespace Pmg.Service.Tasks {
             if (IsServerProtocolViolation(strErrMsg, moPop3Rbx.PPop3State)) {
               mfErrorReconnect = true;
               BadMsgIDsAdd(mstrCurrentMsgUID);
-            } else {
-              GotoNextItemQ();  // Next message
             }
+            GotoNextItemQ();  // Next message
           }
 				}
 			}	catch (Exception ex) {
