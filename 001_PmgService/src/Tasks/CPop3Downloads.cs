@@ -98,8 +98,8 @@ namespace Pmg.Service.Tasks
                PGenErrorOccurred = true;
                PPop3ErrorOccurred = true;
                }
-            // Only cleared on the success path. If MMsgIDsToFile throws, the flag stays true, so
-            // later MWriteMsgIDsEnable calls only set the restart flag and do not start the timer.
+            // Cleared here on the success path and in the catch block if MMsgIDsToFile throws, so
+            // later MWriteMsgIDsEnable calls can start the timer again.
             mfInsideTimerWriteMsgIDs = false;
             if (mfRestartTimerWriteMsgIDs) {
                timerWriteMsgIDs.Start();
@@ -107,6 +107,10 @@ namespace Pmg.Service.Tasks
             }
          catch (Exception ex)
             {
+            mfInsideTimerWriteMsgIDs = false;
+            if (mfRestartTimerWriteMsgIDs) {
+               timerWriteMsgIDs.Start();
+               }
             if (moPmgConfig.POptions.PfDebug) {
                taskPop3Download_WriteLog(this, PmgServiceMessage.MsgType.toCmdLine, 1, Properties.Resources.GEN_Error + Properties.Resources.GEN_Debug
                   + string.Format("Exception dans Write MessageIDs timer event: {0}", CUtil.RemoveAllCrLf(ex.Message))
