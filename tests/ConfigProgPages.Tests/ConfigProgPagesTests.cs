@@ -103,6 +103,16 @@ namespace ConfigProgPages.Tests
         [Fact]
         public void Pop3AccountMadeWithNewInTheRecipientDialogIsSelectedAndSaved()
         {
+            // A refused save (its message box is kept) is saved again without the other addresses.
+            Action<frmPropsRecipient> save = r =>
+            {
+                Ui.Click(r, "cmdSave");
+                if (r.DialogResult == DialogResult.None)
+                {
+                    Ui.Field<TextBox>(r, "txtOtherSmtpAddresses").Text = "";
+                    Ui.Click(r, "cmdSave");
+                }
+            };
             using (var ui = new Ui(Read()))
             {
                 ui.Click("cmdRecips");
@@ -118,7 +128,8 @@ namespace ConfigProgPages.Tests
                     Ui.Click(r, "cmdPop3AccountAdd");
                     Assert.Equal("dora@pop.example.com", Ui.Field<ComboBox>(r, "cmbPop3Account").Text);
                     Ui.Field<TextBox>(r, "txtSmtpAddress").Text = "dora@example.com";
-                    Ui.Click(r, "cmdSave");
+                    Ui.Field<TextBox>(r, "txtOtherSmtpAddresses").Text = "dora.smith@example.com; LOGIN@SMTP";
+                    save(r);
                 });
                 Ui.Click(ui.Page, "cmdNew");
                 ui.Click("cmdSave");
@@ -127,6 +138,25 @@ namespace ConfigProgPages.Tests
             CPmgConfig oCfg = Read();
             CPop3Account oAccount = Assert.Single(oCfg.PPop3Accounts.PList);
             Assert.Equal("dora@example.com", Assert.Single(oAccount.RelatedRecipients(oCfg.PRecipients)).PSmtpAddress);
+
+            // Opened again and changed elsewhere, the other address and the SMTP login tag stay.
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdRecips");
+                ui.Then<frmPropsRecipient>(r =>
+                {
+                    Ui.Field<CheckBox>(r, "chkDontDelete").Checked = true;
+                    save(r);
+                });
+                Ui.Click(ui.Page, "cmdEdit");
+                ui.Click("cmdSave");
+                Assert.Empty(ui.Boxes);
+            }
+            bool fAllMessages, fSmtpLoginTag;
+            List<string> listRoutingInfo, listOtherSmtpAddr;
+            Assert.Single(Read().PRecipients.PList).MDispatchRoutingInfo(out fAllMessages, out listRoutingInfo, out listOtherSmtpAddr, out fSmtpLoginTag);
+            Assert.Equal(new[] { "dora.smith@example.com" }, listOtherSmtpAddr);
+            Assert.True(fSmtpLoginTag);
         }
 
         [Fact]

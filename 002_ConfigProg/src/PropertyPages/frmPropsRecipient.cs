@@ -174,15 +174,15 @@ namespace ConfigProg.PropertyPages
 
 		private string FormatOtherSmtpAddr(List<string> listSmtpAddr, bool fsmtpLoginTag)
 		{
-			// The tag is appended directly after the joined list without a separator, so it must
-			// be parsed back from exactly this text.
+			// The tag is appended after the joined list, separated like any other entry, so it is
+			// parsed back as its own entry.
 			string strmoreSender = fsmtpLoginTag ? "LOGIN@SMTP" : string.Empty;
 			if (listSmtpAddr == null)
 			{
 				return strmoreSender;
 			}
 
-			return string.Join(this.SEP, listSmtpAddr.ToArray()) + strmoreSender;
+			return string.Join(this.SEP, listSmtpAddr.ToArray()) + (fsmtpLoginTag && listSmtpAddr.Count > 0 ? this.SEP : string.Empty) + strmoreSender;
 		}
 
 		
