@@ -529,7 +529,7 @@ namespace ConfigProg.PropertyPages
         private void cmdTryConnection_Click(object sender, EventArgs e)
         {
             if (!string.IsNullOrEmpty(txtServer.Text)
-            &&  !string.IsNullOrEmpty(uctlPassword.txtPassword.Text)
+            &&  (!chkLogin.Checked || !string.IsNullOrEmpty(uctlPassword.txtPassword.Text))
             &&   ValidateAuthOptions())
             {       
                 frmTryConnection oFrm = new frmTryConnection(this);
