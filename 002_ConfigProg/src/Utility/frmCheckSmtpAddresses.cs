@@ -131,14 +131,14 @@ namespace ConfigProg.Utility
             }
             // P_CancelNow is set inside CheckSmtpAddrInLView on the first directory error, so the
             // loop stops after that item and the remaining items keep an empty status.
-            for (int i = 0; i < args.P_LvwItemCount && !args.P_CancelNow; i++)
+            for (int i = 0; i < args.P_LvwItemCount && !args.P_CancelNow && !mbGround.CancellationPending; i++)
             {
                 CheckSmtpAddrInLView(args, i);
                 // The percentage is unused; the report only triggers a list refresh on the UI
                 // thread.
                 this.mbGround.ReportProgress(0);
             }
-            if (args.P_CancelNow)
+            if (args.P_CancelNow || mbGround.CancellationPending)
             {
                 e.Cancel = true;
                 return;
@@ -200,9 +200,19 @@ namespace ConfigProg.Utility
                 // The whole per-item check, including the directory search, runs on the UI thread
                 // via Invoke; the worker thread only drives the loop and blocks until each item is
                 // done.
-                this.Invoke(new CheckSmtpAddrInLViewCallBack(CheckSmtpAddrInLView), new object[] { args, i });
+                try
+                {
+                    this.Invoke(new CheckSmtpAddrInLViewCallBack(CheckSmtpAddrInLView), new object[] { args, i });
+                }
+                catch (InvalidOperationException)
+                {
+                    if (!mbGround.CancellationPending)
+                        throw;
+                }
                 return;
             }
+            if (mbGround.CancellationPending)
+                return;
             ListViewItem lvItem = args.P_Lvw.Items[i];
             lvItem.Selected = true;
             lvItem.EnsureVisible();
@@ -321,8 +331,8 @@ namespace ConfigProg.Utility
         #region private handlers
         private void cmdClose_Click(object sender, EventArgs e)
         {
-            // CancelAsync only sets a flag and DoWork never reads it, so a running check is not
-            // stopped by it.
+            // CancelAsync sets a flag that DoWork and the per-item check read, so a running check
+            // stops before the next address.
             mbGround.CancelAsync();
             mbGround.Dispose();
             this.Close();
