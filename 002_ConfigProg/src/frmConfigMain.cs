@@ -405,7 +405,7 @@ namespace ConfigProg
 					break;
 
 				// Yes commits the open pane first. An aborted commit cancels the close. Otherwise
-				// the save runs. If that save fails, the form still closes after the error
+				// the save runs. If that save fails, the form stays open after the error
 				// message.
 				case DialogResult.Yes:
 					if (!SwitchTask(CurrentTask.None))
@@ -415,6 +415,7 @@ namespace ConfigProg
 					else
 					{
 						cmdSave_Click(null, null);
+						e.Cancel = cmdSave.Enabled;
 					}
 					break;
 
