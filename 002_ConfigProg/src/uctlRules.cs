@@ -523,11 +523,10 @@ namespace ConfigProg
             {
                 if (index > 0)
                 {
-                    // The swap is made on a copy of the bound list and rebound, and PRules.PList
-                    // is not touched here. Reverse(i-1, 2) swaps the selected row with the one
-                    // above it. For example, selecting row 3 swaps rows 2 and 3, and row 2 is then
-                    // selected.
-                    List<TalneFen.CRule> rules = new List<TalneFen.CRule>((BindingList<TalneFen.CRule>)dgridRules.DataSource);
+                    // The swap is made in PRules.PList, and the grid is rebound. Reverse(i-1, 2)
+                    // swaps the selected row with the one above it. For example, selecting row 3
+                    // swaps rows 2 and 3, and row 2 is then selected.
+                    List<TalneFen.CRule> rules = this.moPmgConfig.PRules.PList;
                 	rules.Reverse(dgridRules.SelectedRows[0].Index-1, 2);
                     dgridRules.DataSource = new BindingList<TalneFen.CRule>(rules);
                     dgridRules.Rows[index - 1].Selected = true;
@@ -547,7 +546,7 @@ namespace ConfigProg
             {
                 if (index < dgridRules.RowCount - 1)
                 {
-                    List<TalneFen.CRule> rules = new List<TalneFen.CRule>((BindingList<TalneFen.CRule>)dgridRules.DataSource);
+                    List<TalneFen.CRule> rules = this.moPmgConfig.PRules.PList;
                     // Reverse(i, 2) swaps the selected row with the one below it. For example,
                     // selecting row 3 swaps rows 3 and 4, and row 4 is then selected.
                     rules.Reverse(dgridRules.SelectedRows[0].Index, 2);

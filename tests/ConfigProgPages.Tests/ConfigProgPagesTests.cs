@@ -196,6 +196,24 @@ namespace ConfigProgPages.Tests
         }
 
         [Fact]
+        public void RuleMovedDownIsSavedInItsNewPlace()
+        {
+            File.WriteAllText(Path.Combine(mFolder, CRules.XMLFILE_Rules), "<Content_Rules_Root>"
+                + "<Rule Name=\"first\" Enabled=\"1\" Function=\"0\" Keywords=\"invoice\" DontDownload=\"1\" />"
+                + "<Rule Name=\"second\" Enabled=\"1\" Function=\"0\" Keywords=\"payment\" DontDownload=\"1\" /></Content_Rules_Root>");
+            CPmgConfig oCfg = Read();
+            oCfg.PLicensePmg.P_AllowRules = true;
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdRules");
+                Ui.Field<DataGridView>(ui.Page, "dgridRules").Rows[0].Selected = true;
+                Ui.Click(ui.Page, "cmdMoveDown");
+                ui.Click("cmdSave");
+            }
+            Assert.Equal(new[] { "second", "first" }, Read().PRules.PList.Select(r => r.PstrDisplayname));
+        }
+
+        [Fact]
         public void SpamAndVirusSettingsAreSaved()
         {
             string strScanFolder = Path.Combine(mFolder, "scan");
