@@ -134,8 +134,10 @@ namespace ConfigProg
             set
             {
                 // Any assigned value, true or false, clears the selection.
+                mfInitPhase = true;
                 this.cmbSslOption.SelectedItem = null;
                 this.chkRequireValidCertif.Enabled = false;
+                mfInitPhase = false;
             }
         }
 
