@@ -36,7 +36,7 @@ namespace ConfigProg
             File.WriteAllText(tmp, Convert.ToString(value));
             // Blocks until WordPad exits, so the file read next holds whatever was saved. Unsaved
             // edits are lost and the old text comes back.
-            Process.Start("wordpad.exe", tmp).WaitForExit();
+            Process.Start("wordpad.exe", "\"" + tmp + "\"").WaitForExit();
             value = File.ReadAllText(tmp);
             File.Delete(tmp);
             return value;
