@@ -9,6 +9,7 @@ using System.Windows.Forms;
 using AsyncClientServerLib;
 using AsyncClientServerLib.Message;
 using FastColoredTextBoxNS;
+using Microsoft.Win32;
 using Remote_Control;
 using Xunit;
 
@@ -240,6 +241,25 @@ namespace RemoteControl.Tests
             finally
             {
                 Close(form);
+            }
+        }
+
+        [Fact]
+        public void PreferencesSavedOnExitAreReadAtTheNextStart()
+        {
+            const string strKey = @"Software\Belbedor\BELBEDOR MailGate\Remotecontrol";
+            Registry.CurrentUser.DeleteSubKeyTree(strKey, false);
+            try
+            {
+                var parms = new CRemCtlParms("127.0.0.1", false, false) { PInTaskbar = true, PCloseMinimizes = true };
+                parms.MParmsToReg(false);
+                var next = new CRemCtlParms("127.0.0.1", false, false);
+                Assert.False(next.PShowPreferences);
+                Assert.True(next.PCloseMinimizes);
+            }
+            finally
+            {
+                Registry.CurrentUser.DeleteSubKeyTree(strKey, false);
             }
         }
     }

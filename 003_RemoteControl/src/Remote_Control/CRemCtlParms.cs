@@ -179,16 +179,16 @@ namespace Remote_Control
                               );
             }
             // Each default here only stands in for a missing value in the compare inside
-            // SetRegValue2x. For example, a missing "Put icon in SysTray" with PInTaskbar true
-            // compares "1" with "1", so nothing is written.
+            // SetRegValue2x. For example, a missing "Put icon in SysTray" compares "" with the
+            // new value, so it is always written.
             SetRegValue2x(REMCONTROL_SysTray,
                           PInTaskbar     ? ONE : ZERO,
-                          ONE,   // strDefault
+                          string.Empty,   // strDefault
                           ref fAlert
                           );
             SetRegValue2x(REGPARM_CloseMinimizes,
                           PCloseMinimizes  ? ONE : ZERO,
-                          ONE,  // strDefault
+                          string.Empty,  // strDefault
                           ref fAlert
                           );
             // The compare default 0 is below the 2500 minimum the constructor enforces, so a
