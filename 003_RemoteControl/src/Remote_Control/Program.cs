@@ -88,8 +88,9 @@ namespace Remote_Control
                 } // end of try
                 catch (Exception exc)
                 {
-                    frmRemCtrl.DisconnectFromService();			// idempotent
+                    if (frmRemCtrl != null) frmRemCtrl.DisconnectFromService();			// idempotent
                     AutoClosingMessageBox.Show(string.Format("Unexpected error occurred: {0}. Restarting...", exc.Message), strDialogCaption, MessageBoxIcon.Warning, 10000);
+                    if (frmRemCtrl == null) return;
                     // The warning closes itself after 10000 ms (10 s). Forcing Ignore makes an
                     // error restart the window instead of ending the process.
                     frmRemCtrl.DialogResult = DialogResult.Ignore;
