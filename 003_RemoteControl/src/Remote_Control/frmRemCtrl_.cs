@@ -688,7 +688,7 @@ namespace Remote_Control
                         new FastColoredTextBoxNS.Place(0, fctb.LinesCount-1));
                 }
                 // Adjust potential search results accordingly
-                if (mSearchResutlts != null)
+                if (mSearchResutlts != null && fctb == mfctbSearchResults)
                 {
                     // Stored search ranges hold line numbers too and must shift by the same count,
                     // or Next and Previous would select other text.
@@ -1985,11 +1985,12 @@ namespace Remote_Control
             try
             {
                 FastColoredTextBoxNS.Range rr;
-                // A new result set is built only for a fresh search or a new tab; otherwise the
-                // stored set is stepped.
-                if (fTabChanged)
+                // A new result set is built only for a fresh search, a new tab or a set from
+                // another box; otherwise the stored set is stepped.
+                if (fTabChanged || fctb != mfctbSearchResults)
                 {
                     mSearchResutlts = new CSearchResults(fctb, toolstriptxtSearch.Text);
+                    mfctbSearchResults = fctb;
                     if (fFwd)
                     {
                         rr = mSearchResutlts.MGetFirst();
@@ -2271,6 +2272,7 @@ namespace Remote_Control
 
         #region shortcut keys
         private CSearchResults mSearchResutlts;
+        private FastColoredTextBoxNS.FastColoredTextBox mfctbSearchResults;
         private TabPage mtabpageSearchStart;
         #endregion
         #endregion FastColoredTextBox
