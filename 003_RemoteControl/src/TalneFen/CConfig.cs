@@ -152,6 +152,7 @@ namespace TalneFen
 
 		private void ConfigConstructor( string strConfigFolder, string strAppFolder, string strRegKey)
 		{
+			mstrAppFolder = strAppFolder;
 			try
 			{
 				// An IOException is raised when the command-line file is missing or a config
@@ -162,7 +163,6 @@ namespace TalneFen
 			{
 				throw ex; // all exceptions will be handled by the caller
 			}
-			mstrAppFolder = strAppFolder;
 			P_RemoteMachineName = string.Empty;
 		}
 
