@@ -24,9 +24,9 @@ namespace TalneFen
 		private readonly Queue<T> m_Queue;
 
 		// http://msdn.microsoft.com/en-us/library/dd267265.aspx
-		public CTQueue() { m_Queue = new Queue<T>(); }
-		public CTQueue(int capacity) { m_Queue = new Queue<T>(capacity); }
-		public CTQueue(IEnumerable<T> collection) { m_Queue = new Queue<T>(collection); }
+		public CTQueue() { m_Queue = this; }
+		public CTQueue(int capacity) : base(capacity) { m_Queue = this; }
+		public CTQueue(IEnumerable<T> collection) : base(collection) { m_Queue = this; }
 
 		// http://msdn.microsoft.com/en-us/library/s793z9y2.aspx
 		// http://msdn.microsoft.com/en-us/library/system.collections.ienumerator.aspx
