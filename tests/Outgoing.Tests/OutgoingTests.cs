@@ -233,7 +233,8 @@ namespace Outgoing.Tests
                 Assert.True(oLate.P_DateLastNotify > DateTime.Now.AddMinutes(-1));
                 Assert.All(oInternal.Received, m => Assert.Equal(new[] { OutgoingService.SENDER }, m.RcptTo));
                 Assert.Contains(oInternal.Received, m => m.Data.Contains("Old news") && m.Data.Contains("Hello from long ago."));
-                Assert.Contains(oInternal.Received, m => m.Data.Contains("Running late") && !m.Data.Contains("Hello from long ago."));
+                // The warning carries the headers only, without the original's Content-Type.
+                Assert.Contains(oInternal.Received, m => m.Data.Contains("Running late") && !m.Data.Contains("Hello from long ago.") && !m.Data.Contains("iso-8859-15"));
                 // A warning is not repeated on the next passes.
                 oService.Wait(() => false, 3);
                 Assert.Equal(2, oInternal.Received.Count);
@@ -243,7 +244,7 @@ namespace Outgoing.Tests
         private static COblavikSmtpMsg Queued(COutgoing oOutgoing, string strFileKey, string strSubject, DateTime datQueued)
         {
             var oMsg = new COblavikSmtpMsg(oOutgoing) { P_FileKey = strFileKey, P_MailFrom = "<" + OutgoingService.SENDER + ">", P_MessageSubject = strSubject };
-            File.WriteAllText(oMsg.P_FileName, "From: " + OutgoingService.SENDER + "\r\nTo: bob@outside.test\r\nSubject: " + strSubject + "\r\n\r\nHello from long ago.\r\n");
+            File.WriteAllText(oMsg.P_FileName, "From: " + OutgoingService.SENDER + "\r\nTo: bob@outside.test\r\nSubject: " + strSubject + "\r\nContent-Type: text/plain; charset=iso-8859-15\r\n\r\nHello from long ago.\r\n");
             oMsg.P_Size = new FileInfo(oMsg.P_FileName).Length;
             oMsg.P_DateQueued = oMsg.P_DateLastNotify = datQueued;
             oMsg.M_RcptToAdd("<bob@outside.test>");

@@ -231,7 +231,7 @@ namespace TalneFen {
         }//MCopyToErrSubDir
 
         public static string MCleanAddr(string strDirtyAddr) { //(strips away " (NEVER)" and similar remnants)
-            string[] strAddrList = strDirtyAddr.Split(new char[] { ' ' }, 2, StringSplitOptions.RemoveEmptyEntries);
+            string[] strAddrList = (strDirtyAddr ?? string.Empty).Split(new char[] { ' ' }, 2, StringSplitOptions.RemoveEmptyEntries);
             return strAddrList.Length > 0 ? strAddrList[0] : "<>";
         }//MCleanAddr
         
@@ -347,9 +347,9 @@ namespace TalneFen {
                                 fDelMultiLineHeader = strLine[0] == '\t' || strLine[0] == ' '; //tab or space indicates continued line of multi-line Content-Type header
                             }
                             else {
-                                // The match is case-sensitive and only checks the start of the
+                                // The match ignores case and only checks the start of the
                                 // line. A following indented line is removed along with it.
-                                fDelMultiLineHeader = strLine.StartsWith("Content-type");
+                                fDelMultiLineHeader = strLine.StartsWith("Content-type", StringComparison.OrdinalIgnoreCase);
                             }
                         }
                         if (!fDelMultiLineHeader) {
