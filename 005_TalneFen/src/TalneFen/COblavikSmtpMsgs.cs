@@ -175,9 +175,9 @@ namespace TalneFen
                 if (fMoveFile)
                     fRetCode = oMsg.MCopyToErrSubDir(out strMsg);
                 // The file is copied to the error subdirectory first, and the queue file is
-                // deleted only when fMoveFile is set. If the copy fails, the entry is still
-                // removed from the list, but fRetCode stays false.
-                if (MRemove(oMsg, fMoveFile))
+                // deleted only when fMoveFile is set and the copy succeeded. If the copy fails,
+                // the entry is still removed from the list, but fRetCode stays false.
+                if (MRemove(oMsg, fMoveFile && fRetCode))
                     strMsg += string.Format("The message ({0}) has been deleted from the queue.", strFileKey);
                 else
                 {
