@@ -146,11 +146,12 @@ namespace LannoLix
             // Bind Processing to a separate thread:
             Thread tcpHandler = new Thread(new ParameterizedThreadStart(HandleClientComm));
             // A connection beyond the limit is still accepted and handed the full flag from
-            // mCanAccept; index and flag are read before the Add below and outside the lock. With
+            // mCanAccept; index and flag are read under the lock together with the Add below. With
             // two clients active, the third gets index 3 and false.
-            CSmtpClientConn smtpClientConn = new CSmtpClientConn(tcpClient, this.mGetClientIndex(), this.mCanAccept(), mSmtpClientParms);
+            CSmtpClientConn smtpClientConn;
             lock (this)
             {
+                smtpClientConn = new CSmtpClientConn(tcpClient, this.mGetClientIndex(), this.mCanAccept(), mSmtpClientParms);
                 this.mtcpClients.Add(smtpClientConn);
             }
             // The connection is added to the list before its thread starts, so the Remove in
