@@ -739,7 +739,7 @@ namespace Pmg.Service.Tasks
 					intTempErrorFreeze_minutes= 1;
 				// Relay retries use a fixed delay and never change the multiplier.
 				oOblavikMsg.P_FreezeUntil= DateTime.Now +
-					new TimeSpan(0, (int)intTempErrorFreeze_minutes, 0);
+					new TimeSpan(0, intTempErrorFreeze_minutes, 0);
 			}
 			//
 			this.mOutDeQs.MWriteOutQXML(false);
