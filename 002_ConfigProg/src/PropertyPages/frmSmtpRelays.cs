@@ -143,13 +143,13 @@ namespace ConfigProg.PropertyPages
                 txtDomain.Text = string.Empty;
                 txtServer.Text = string.Empty;
                 // A new relay starts with port 25 and no SSL.
-                txtPort.Text   = 25.ToString();
+                txtPort.Text   = COutgoing.DEFAULTPORT_SMTP.ToString();
                 chkLogin.Checked    = false;
                 chkUseSendersCreds.Checked = false;
                 txtUsername.Text    = string.Empty;
                 uctlPassword.txtPassword.Text = string.Empty;
                 uctlSSL.PSelectedOption = C_SmtpClient.SSLOption.None;
-                uctlSSL.PCurrentPort = 25;                
+                uctlSSL.PCurrentPort = COutgoing.DEFAULTPORT_SMTP;                
             }
             else
             {
