@@ -176,7 +176,7 @@ namespace ConfigProg.PropertyPages
 		{
 			// The tag is appended after the joined list, separated like any other entry, so it is
 			// parsed back as its own entry.
-			string strmoreSender = fsmtpLoginTag ? "LOGIN@SMTP" : string.Empty;
+			string strmoreSender = fsmtpLoginTag ? COutgoing.TAG_SMTPLOGIN : string.Empty;
 			if (listSmtpAddr == null)
 			{
 				return strmoreSender;
