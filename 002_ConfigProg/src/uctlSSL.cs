@@ -105,8 +105,8 @@ namespace ConfigProg
                 // this flag makes it return early so loading a value is not reported as a user
                 // edit and never moves the port.
                 mfInitPhase = true;
-                // The validity flag is carried by the checkbox. Line 191 strips it so the value
-                // can match the bare options held by the list items.
+                // The validity flag is carried by the checkbox. SslOptionWithoutCertifValidation
+                // strips it so the value can match the bare options held by the list items.
                 chkRequireValidCertif.Checked = (value & C_SmtpClient.SSLOption.SSL_AcceptOnlyValidCertificates) == C_SmtpClient.SSLOption.SSL_AcceptOnlyValidCertificates;
                 C_SmtpClient.SSLOption enuSslOptionSelected = CConfig.SslOptionWithoutCertifValidation(value);
                 foreach (CSslListItem objItem in this.cmbSslOption.Items)
