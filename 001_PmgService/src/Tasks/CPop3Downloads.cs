@@ -98,19 +98,9 @@ namespace Pmg.Service.Tasks
                PGenErrorOccurred = true;
                PPop3ErrorOccurred = true;
                }
-            // Cleared here on the success path and in the catch block if MMsgIDsToFile throws, so
-            // later MWriteMsgIDsEnable calls can start the timer again.
-            mfInsideTimerWriteMsgIDs = false;
-            if (mfRestartTimerWriteMsgIDs) {
-               timerWriteMsgIDs.Start();
-               }
             }
          catch (Exception ex)
             {
-            mfInsideTimerWriteMsgIDs = false;
-            if (mfRestartTimerWriteMsgIDs) {
-               timerWriteMsgIDs.Start();
-               }
             if (moPmgConfig.POptions.PfDebug) {
                taskPop3Download_WriteLog(this, PmgServiceMessage.MsgType.toCmdLine, 1, Properties.Resources.GEN_Error + Properties.Resources.GEN_Debug
                   + string.Format("Exception dans Write MessageIDs timer event: {0}", CUtil.RemoveAllCrLf(ex.Message))
@@ -120,6 +110,12 @@ namespace Pmg.Service.Tasks
             PPop3ErrorOccurred = true;
             }
          finally {
+            // Cleared also when MMsgIDsToFile throws, so later MWriteMsgIDsEnable calls can start
+            // the timer again.
+            mfInsideTimerWriteMsgIDs = false;
+            if (mfRestartTimerWriteMsgIDs) {
+               timerWriteMsgIDs.Start();
+               }
             // The finished event is set only when no further run was requested. A restart keeps it
             // reset until the next run's handler ends.
             if (!mfRestartTimerWriteMsgIDs) {
