@@ -1460,7 +1460,7 @@ Public Class C_Pop3AccountRebex
                         mfPop3ConnectionInProgress = False
                         fDisconnected = False
                         fTimeOut = False
-                        strDetailedError = Pop3ExceptionErrMsg(ex, "GetMsgList.NoUIDL", fTimeOut, fDisconnected)
+                        strDetailedError = Pop3ExceptionErrMsg(ex2, "GetMsgList.NoUIDL", fTimeOut, fDisconnected)
                         If Not String.IsNullOrEmpty(moPop3ServerParms.PstrSslCertCheckResult) Then
                             strDetailedError &= " / Certif. validation: " & moPop3ServerParms.PstrSslCertCheckResult
                         End If
@@ -1516,10 +1516,16 @@ Public Class C_Pop3AccountRebex
         End Try
         mfPop3DisconnectInProgress = False
         'We dispose of the Pop3 class, very useful if we changed some connect parms.
+        Dim intPop3Timeout As Integer = moPop3.Timeout
         Try
             moPop3.Dispose()
         Catch ex As Exception
         End Try
+        moPop3 = New Pop3
+        moPop3.Timeout = intPop3Timeout
+        moPop3.Settings.IgnoreInvalidEndings = True 'WARNING/ DO NOT omit. default = Not true !!!
+        moPop3.Settings.IgnoreUnparsableHeaders = True 'do not throw exceptions if message has invalid headers
+        moPop3.Settings.IgnoreUnparsableSignatures = True 'do not throw exceptions if message has invalid signature
 
     End Sub
 
@@ -1793,8 +1799,9 @@ Public Class C_Pop3AccountRebex
                             RaiseEvent EUnexpectedError(Pop3State.Downloading, _
                             String.Concat("Save message to file error: ", ex.Message))
                             Throw ex
+                        Finally
+                            ioFileStream.Close()
                         End Try
-                        ioFileStream.Close()
                     Catch ex As Exception
                         RaiseEvent EUnexpectedError(Pop3State.Downloading, _
                         String.Concat("Save message to file error/2: ", ex.Message))
@@ -2108,11 +2115,13 @@ Public Class C_Pop3AccountRebex
                 Dim ntemp As Integer
                 strResp = SmtpExceptionErrMsg(ex, "Login/Sync", oSmtpParms)
 
-                For ntemp = 0 To Me.mcollMsgs.Count - 1
-                    With Me.mcollMsgs.Item(ntemp)
-                        RaiseEvent ESendMsgDone(False, ntemp, strResp) 'Msg Send success or not 
-                    End With
-                Next
+                If Me.mcollMsgs IsNot Nothing Then
+                    For ntemp = 0 To Me.mcollMsgs.Count - 1
+                        With Me.mcollMsgs.Item(ntemp)
+                            RaiseEvent ESendMsgDone(False, ntemp, strResp) 'Msg Send success or not 
+                        End With
+                    Next
+                End If
 
                 RaiseEvent ESendMsgsDone(False, 0, strResp)
             End Try
@@ -2148,11 +2157,13 @@ Public Class C_Pop3AccountRebex
         Else
             strResp = SmtpExceptionErrMsg(ex, "Connect/LoginDone", oSmtpParms)
             Dim ntemp As Integer
-            For ntemp = 0 To Me.mcollMsgs.Count - 1
-                With Me.mcollMsgs.Item(ntemp)
-                    RaiseEvent ESendMsgDone(False, ntemp, strResp) 'Msg Send success or not 
-                End With
-            Next
+            If Me.mcollMsgs IsNot Nothing Then
+                For ntemp = 0 To Me.mcollMsgs.Count - 1
+                    With Me.mcollMsgs.Item(ntemp)
+                        RaiseEvent ESendMsgDone(False, ntemp, strResp) 'Msg Send success or not 
+                    End With
+                Next
+            End If
             RaiseEvent ESendMsgsDone(False, 0, strResp)
         End If
     End Sub
@@ -2250,7 +2261,6 @@ Public Class C_Pop3AccountRebex
                 'Problem with an encoding that the Smtp server does not accept.
                 'Inform user
                 'Then try one more time with SkipContentTransferEncodingCheck set to True
-                oSmtpParms.PUseMailFrom = False
                 fTryAgain = True
                 RaiseEvent EUnexpectedError(Pop3State.No_ErrorRetry, String.Format("Problem with message content-transfer-encoding. Message will be handled with transfer-encoding-check disabled."))
                 moSmtp.Settings.SkipContentTransferEncodingCheck = True
