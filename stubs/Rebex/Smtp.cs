@@ -160,10 +160,10 @@ namespace Rebex.Net
             }
         }
 
-        /// <summary>The extensions the client may use; once connected, only those the server offers too.</summary>
+        /// <summary>The extensions the client may use.</summary>
         public SmtpExtensions EnabledExtensions
         {
-            get { return IsConnected ? mEnabled & SupportedExtensions : mEnabled; }
+            get { return mEnabled; }
             set { mEnabled = value; ApplyEnabled(); }
         }
 
