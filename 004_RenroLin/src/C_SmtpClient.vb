@@ -430,15 +430,14 @@ Public Class C_SmtpClient
         Private Sub bGround_RunWorkerCompleted(ByVal sender As System.Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles bGround.RunWorkerCompleted
             If Me.mfHadCompletedEvent Then Exit Sub
             Me.mfHadCompletedEvent = True
-            Dim oInParms As CMsgSendParmsAndDomains = Nothing
-            If Not e.Cancelled AndAlso e.Error Is Nothing Then oInParms = DirectCast(e.Result, CMsgSendParmsAndDomains)
             If e.Cancelled Then
                 RaiseEvent ESendDirDone(False, "Send operation has been cancelled by smtp client (bground task)")
             ElseIf e.Error IsNot Nothing Then
                 RaiseEvent ESendDirDone(False, String.Format("Error occurred during send operation: {0}", e.Error.Message))
-            ElseIf oInParms Is Nothing Then
+            ElseIf e.Result Is Nothing Then
                 RaiseEvent ESendDirDone(False, "Error occurred during send operation (bground task)")
             Else
+                Dim oInParms As CMsgSendParmsAndDomains = DirectCast(e.Result, CMsgSendParmsAndDomains)
                 RaiseEvent ESendDirDone(Not oInParms.PoDomains.P_f4xxResultExist, String.Empty)
             End If
 
