@@ -754,12 +754,16 @@ Public Class C_Pop3AccountRebex
 
     Public Sub New()
 
+        CreatePop3()
+
+        PSslAllowAllSuites = False 'means use default list to make  SSL connection
+    End Sub
+
+    Private Sub CreatePop3()
         moPop3 = New Pop3
         moPop3.Settings.IgnoreInvalidEndings = True 'WARNING/ DO NOT omit. default = Not true !!!
         moPop3.Settings.IgnoreUnparsableHeaders = True 'do not throw exceptions if message has invalid headers
         moPop3.Settings.IgnoreUnparsableSignatures = True 'do not throw exceptions if message has invalid signature
-
-        PSslAllowAllSuites = False 'means use default list to make  SSL connection
     End Sub
 
 #Region "Common Pop3 & Smtp"
@@ -1521,11 +1525,8 @@ Public Class C_Pop3AccountRebex
             moPop3.Dispose()
         Catch ex As Exception
         End Try
-        moPop3 = New Pop3
+        CreatePop3()
         moPop3.Timeout = intPop3Timeout
-        moPop3.Settings.IgnoreInvalidEndings = True 'WARNING/ DO NOT omit. default = Not true !!!
-        moPop3.Settings.IgnoreUnparsableHeaders = True 'do not throw exceptions if message has invalid headers
-        moPop3.Settings.IgnoreUnparsableSignatures = True 'do not throw exceptions if message has invalid signature
 
     End Sub
 
