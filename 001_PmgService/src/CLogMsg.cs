@@ -167,6 +167,9 @@ namespace Pmg.Service
             {
                 var oIntMailServ = moPmgConfig.PInternalMailServer;
                 string strServerResponse = string.Empty;
+                // The event is created before the send starts, as the completion handler that
+                // sets it may run before M_SendMsgColl returns.
+                mSendCompleted = new ManualResetEvent(false);
                 if (moPop3SendLog.M_SendMsgColl(oIntMailServ.P_strSendIncomingTo, oIntMailServ.P_intSendIncomingToPort, oIntMailServ.P_enumUseSSL,
                     oIntMailServ.P_strSmtpLogin, oIntMailServ.P_strSmtpPwd, oIntMailServ.P_enumSmtpAuth, 60, ref strServerResponse))
                 {
@@ -176,10 +179,7 @@ namespace Pmg.Service
                             strResultingAction, false, AsyncClientServerLib.Message.PmgServiceMessage.MessageStyle.Normal, false);
                     }
                     mServiceHost.MWriteStatus("Sending session log...");
-                    // The event is created before waiting, but the handler that sets it may
-                    // already have run if the send finished this quickly. The wait allows 61000
-                    // ms, which is the 60 s send timeout plus 1 s.
-                    mSendCompleted = new ManualResetEvent(false);
+                    // The wait allows 61000 ms, which is the 60 s send timeout plus 1 s.
                     bool fWaitTimeOut = !mSendCompleted.WaitOne(1 * 60 * 1000 + 1000);
                     mServiceHost.MWriteStatus(string.Empty);
                     if (fWaitTimeOut)
