@@ -320,11 +320,16 @@ namespace Service.Tests
 
             string output = RunConsole(
                 When(() => true, "P"),
+                When(() => true, "P"),
+                When(() => true, "C"),
                 When(() => true, "C"),
                 When(() => true, "1"),
                 When(() => pop3.Mailbox.Count == 0, "Q"));
 
-            Assert.Contains("[Q]uit, [C]ontinue", output);
+            // a second P or C is not understood, and the menu lists each choice once
+            Assert.Contains("[Q]uit, [C]ontinue : ", output);
+            Assert.DoesNotContain("[C]ontinue, [C]ontinue", output);
+            Assert.DoesNotContain("[P]ause, [P]ause", output);
             Assert.Single(smtp.Received);
             Assert.Empty(pop3.Mailbox);
         }

@@ -47,7 +47,7 @@ namespace Pmg.Service.Framework
                         running = false;
                         break;
                     case "P":
-                        if (fCanPauseAndContinue)
+                        if (fCanPauseAndContinue && listChoices.Contains(CHOICE_Pause))
                         {
                             service.OnPause();
                             listChoices.Remove(CHOICE_Pause);
@@ -59,7 +59,7 @@ namespace Pmg.Service.Framework
                         }
                         break;
                     case "C":
-                        if (fCanPauseAndContinue)
+                        if (fCanPauseAndContinue && listChoices.Contains(CHOICE_Continue))
                         {
                             service.OnContinue();
                             listChoices.Add(CHOICE_Pause);
