@@ -214,6 +214,29 @@ namespace ConfigProgPages.Tests
         }
 
         [Fact]
+        public void MessageLoadedFromFileIsTriedWithItsOwnHeaders()
+        {
+            File.WriteAllText(Path.Combine(mFolder, CRules.XMLFILE_Rules), "<Content_Rules_Root>"
+                + "<Rule Name=\"campaign\" Enabled=\"1\" Function=\"0\" Where=\"3\" Keywords=\"spring-offer\" /></Content_Rules_Root>");
+            string strMsgFile = Path.Combine(mFolder, "offer.eml");
+            File.WriteAllText(strMsgFile, "From: shop@outside.example\r\nX-Campaign: spring-offer\r\nSubject: hello\r\n\r\nHello.\r\n");
+            CPmgConfig oCfg = Read();
+            oCfg.PLicensePmg.P_AllowRules = true;
+            // as CPmgConfig passes the option on after reading a licence that holds it
+            oCfg.PRules.MRefresh(oCfg.PLicensePmg.P_AllowRules);
+            using (var ui = new Ui(oCfg))
+            {
+                ui.Click("cmdRules");
+                Ui.Click(ui.Page, "cmdTryContentCheck");
+                frmTryContentCheck frmTry = ui.Form.PfrmTryContentCheck;
+                ui.ThenOpen(strMsgFile);
+                Ui.Click(frmTry, "cmdReadMsgFromFile");
+                Assert.Empty(ui.Boxes);
+                Assert.StartsWith(Res("TRYCCHECK_Intercepted"), Ui.Field<TextBox>(frmTry, "txtResult").Text);
+            }
+        }
+
+        [Fact]
         public void SpamAndVirusSettingsAreSaved()
         {
             string strScanFolder = Path.Combine(mFolder, "scan");
@@ -379,6 +402,22 @@ namespace ConfigProgPages.Tests
         public void Then<T>(Func<T, bool> ready, Action<T> act) where T : Form
         {
             mActions.Add(new CAction { PType = typeof(T), PReady = f => ready((T)f), PAct = f => act((T)f) });
+        }
+
+        /// <summary>The next file dialog (Mono's own form) opens strFile.</summary>
+        public void ThenOpen(string strFile)
+        {
+            mActions.Add(new CAction
+            {
+                PType = typeof(CommonDialog).GetNestedType("DialogForm", BindingFlags.NonPublic),
+                PReady = f => true,
+                PAct = f =>
+                {
+                    object oDialog = Field<CommonDialog>(f, "owner");
+                    Field<ComboBox>(oDialog, "fileNameComboBox").Text = strFile;
+                    Field<Button>(oDialog, "openSaveButton").PerformClick();
+                }
+            });
         }
 
         private void Tick(object sender, EventArgs e)

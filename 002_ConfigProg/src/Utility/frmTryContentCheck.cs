@@ -114,17 +114,16 @@ namespace ConfigProg.Utility {
 					try {
 						moPop3Client.M_IncReadMsg(false, oFileDialog.FileName);
 						EnableControls(false);
-						// Setting the text boxes below fires DisableMsgFromFile, which clears this
-						// check box again, so the test below then composes a message from the
-						// boxes.
-						chkMsgFromFile.Checked = true;
-						chkMsgFromFile.Enabled = true;
 						txtSenderAddress.Text = moPop3Client.get_PIncFrom(false, 0, C_Pop3AccountRebex.MailAddressField.Anywhere);
 						txtSubject.Text = moPop3Client.get_PIncSubject(false);
 						txtHtml.Text = moPop3Client.PIncHtmlText;
 						List<String> listAtt = CRule.GetListOfAttachments(moPop3Client);
 						// Joined with "; ", for example "a.pdf; b.doc".
 						txtAttachments.Text = String.Join(';' + " ", listAtt.ToArray());
+						// Setting the text boxes above fires DisableMsgFromFile, so the box is
+						// checked after them, and the test below reads the loaded message.
+						chkMsgFromFile.Checked = true;
+						chkMsgFromFile.Enabled = true;
 
 						cmdTry_Click(null, null);	// This should initiate scan.
 					} catch (Exception ex) {
