@@ -178,8 +178,8 @@ namespace LannoLix
                         {
                             if (ns.CanRead)
                             {
-                                // Bytes are decoded as ASCII, so non-ASCII bytes do not survive
-                                // into the message text.
+                                // Bytes are decoded as Latin-1, one character each, and the
+                                // queue file is written the same way, so 8-bit data stays as sent.
                                 intBytesRead = ns.Read(baBuf, 0, 4096);
                             }
                             else
@@ -200,7 +200,7 @@ namespace LannoLix
                         {
                             break;
                         }
-                        System.Text.ASCIIEncoding encoding = new System.Text.ASCIIEncoding();
+                        System.Text.Encoding encoding = System.Text.Encoding.GetEncoding(28591);
                         strDataReadIn = encoding.GetString(baBuf, 0, intBytesRead);
                         if (mParms.P_fLogSmtpDialog && ESMTPDialog != null)
                         {
@@ -942,7 +942,7 @@ namespace LannoLix
             try
             {
                 FileStream fs = new FileStream(this.moCurrentMsg.P_FileName, FileMode.Create, FileAccess.Write, FileShare.Read);
-                this.mtextwrOblavikMsg = new StreamWriter(fs) { NewLine = "\r\n" };
+                this.mtextwrOblavikMsg = new StreamWriter(fs, Encoding.GetEncoding(28591)) { NewLine = "\r\n" };
                 // The client address appears in the header only in debug mode.
                 string strIpAddress = mParms.PDebug ? string.Format(" ([{0}])", GetIpAddress(mtcpClient.Client.RemoteEndPoint)) : string.Empty;
                 string strMsg = "Received: " +

@@ -2,6 +2,7 @@ using System;
 using System.IO;
 using System.Linq;
 using System.Net.Sockets;
+using System.Text;
 using TalneFen;
 using TestServers;
 using Xunit;
@@ -33,6 +34,31 @@ namespace Outgoing.Tests
                 string strLog = string.Join("\n", Directory.GetFiles(oService.PLogFolder).Select(File.ReadAllText));
                 Assert.Contains("bob@outside.test", strLog);
                 Assert.Contains("Quarterly figures", strLog);
+            }
+        }
+
+        [Fact]
+        public void MessageWithAn8BitBody_IsQueuedByteForByte()
+        {
+            Encoding oLatin1 = Encoding.GetEncoding(28591);
+            using (var oInternal = new SmtpTestServer())
+            using (var oService = new OutgoingService(oInternal.Port, OutgoingService.FreePort(), false))
+            {
+                using (var oClient = new TcpClient("127.0.0.1", oService.PListenPort))
+                using (var oReader = new StreamReader(oClient.GetStream(), oLatin1))
+                using (var oWriter = new StreamWriter(oClient.GetStream(), oLatin1) { NewLine = "\r\n", AutoFlush = true })
+                {
+                    oReader.ReadLine();
+                    foreach (string strCommand in new[] { "HELO corp.local", "MAIL FROM:<" + OutgoingService.SENDER + ">", "RCPT TO:<bob@outside.test>", "DATA",
+                        "Subject: Menu\r\nContent-Type: text/plain; charset=iso-8859-1\r\nContent-Transfer-Encoding: 8bit\r\n\r\nCaf\u00e9 cr\u00e8me\r\n.", "QUIT" })
+                    {
+                        oWriter.WriteLine(strCommand);
+                        oReader.ReadLine();
+                    }
+                }
+
+                Assert.True(oService.Wait(() => oService.PQueue.Length == 1, 30), "not queued");
+                Assert.Contains("\r\n\r\nCaf\u00e9 cr\u00e8me\r\n", File.ReadAllText(oService.PQueue[0].P_FileName, oLatin1));
             }
         }
 
